@@ -1,0 +1,243 @@
+Imports System.IO
+Imports System.Net
+Imports System.Runtime.CompilerServices
+Imports System.ServiceModel
+Imports System.ServiceModel.Channels
+Imports System.ServiceModel.Web
+Imports System.Web
+
+Imports log4net
+Imports Newtonsoft.Json
+Imports System.Configuration
+
+Imports System.ServiceModel.Activation
+
+<ServiceContract(Namespace:="")>
+<AspNetCompatibilityRequirements(RequirementsMode:=AspNetCompatibilityRequirementsMode.Allowed)>
+Public Class GroundPay
+
+    Private Shared ReadOnly log As ILog = LogManager.GetLogger(Reflection.MethodBase.GetCurrentMethod().DeclaringType)
+
+
+    <OperationContract()>
+    Function GetAuthenticationKey(ByVal TokenizedParams As String) As Stream
+
+        Dim resultStr As String = "{}"
+
+        Dim memoryStream As New MemoryStream()
+        Dim writer As New StreamWriter(memoryStream)
+        Dim sCustCode As String = ""
+
+        Try
+
+            resultStr = GroundPayAPI.GetAuthenticationKey(TokenizedParams, "")
+
+        Catch Exp As WebException
+
+
+            If Exp.Response IsNot Nothing Then
+                Using responseStream As Stream = Exp.Response.GetResponseStream()
+                    Using reader As New StreamReader(responseStream)
+                        Dim errorResponse As String = reader.ReadToEnd()
+
+                        resultStr = "{""error"": """ & errorResponse & """}"
+                    End Using
+                End Using
+            End If
+
+        Catch Exp As Exception
+            resultStr = "{""error"": """ & Exp.Message & """}"
+
+        End Try
+        LogToFile("GetAuthenticationKey", sCustCode, TokenizedParams, resultStr)
+
+        writer.Write(resultStr)
+
+
+        writer.Flush()
+        WebOperationContext.Current.OutgoingResponse.ContentType = "application/json; charset=utf-8"
+
+        memoryStream.Position = 0
+        Return memoryStream
+
+    End Function
+
+    <OperationContract()>
+    Function GetTokenByhostedPaymentsAccountId(ByVal TokenizedParams As String) As Stream
+
+        Dim resultStr As String = "{}"
+        Dim memoryStream As New MemoryStream()
+        Dim writer As New StreamWriter(memoryStream)
+        Dim sCustCode As String = ""
+        Try
+
+            resultStr = GroundPayAPI.GetTokenByhostedPaymentsAccountId(TokenizedParams, "", 0)
+        Catch Exp As WebException
+
+            If Exp.Response IsNot Nothing Then
+                Using responseStream As Stream = Exp.Response.GetResponseStream()
+                    Using reader As New StreamReader(responseStream)
+                        Dim errorResponse As String = reader.ReadToEnd()
+
+                        resultStr = "{""error"": """ & errorResponse & """}"
+                    End Using
+                End Using
+            End If
+
+        Catch Exp As Exception
+            resultStr = "{""error"": """ & Exp.Message & """}"
+
+        End Try
+
+        LogToFile("GetTokenByhostedPaymentsAccountId", sCustCode, TokenizedParams, resultStr)
+        writer.Write(resultStr)
+
+        writer.Flush()
+
+        WebOperationContext.Current.OutgoingResponse.ContentType = "application/json; charset=utf-8"
+        memoryStream.Position = 0
+        Return memoryStream
+    End Function
+
+    <OperationContract()>
+    Function ProcessGetClearTextToken(ByVal TokenizedParams As String) As Stream
+        Dim resultStr As String = "{}"
+        Dim memoryStream As New MemoryStream()
+        Dim writer As New StreamWriter(memoryStream)
+        Dim sCustCode As String = ""
+        Try
+
+
+            Dim ResStr As String = ProjectTools.DecryptParamsDataByAES256(TokenizedParams, "", True)
+
+            Dim Vinfo() As String = Split(ResStr & "[$][$][$][$][$][$][$][$]", "[$]")
+            Dim groupId As String = Vinfo(8)
+            Dim pan As String = Vinfo(0)
+            Dim expirationMonth As String = Vinfo(1)
+            Dim expirationYear As String = Vinfo(2)
+
+            Dim expirationDate As String = Vinfo(4)
+            Dim cvv As String = Vinfo(3)
+            Dim billingCustomerNumber As String = Vinfo(5)
+            Dim zip As String = Vinfo(6)
+            Dim streetAddress As String = Vinfo(7)
+            Dim ErrMsg As String = ""
+            resultStr = GroundPayAPI.GetClearTextToken(groupId, pan, expirationMonth, expirationYear, expirationDate, cvv, billingCustomerNumber, zip, streetAddress)
+
+            log.Info("resultStr: " & ProjectTools.Encrypt(resultStr, False))
+            LogToFile("ProcessGetClearTextToken", groupId, TokenizedParams, ProjectTools.Encrypt(resultStr, False))
+        Catch Exp As Exception
+            log.Error(Exp)
+        End Try
+        writer.Write(resultStr)
+
+
+        writer.Flush()
+        WebOperationContext.Current.OutgoingResponse.ContentType = "application/json; charset=utf-8"
+        memoryStream.Position = 0
+
+        Return memoryStream
+    End Function
+
+    <OperationContract()>
+    Function PreAuthByHostedPaymentsAccountId(ByVal TokenizedParams As String) As Stream
+        Dim resultStr As String = "{}"
+        Dim memoryStream As New MemoryStream()
+        Dim writer As New StreamWriter(memoryStream)
+        Dim sCustCode As String = ""
+        Try
+
+            Dim ResStr As String = ProjectTools.DecryptParamsDataByAES256(TokenizedParams, "", True)
+            Dim Vinfo() As String = Split(ResStr & "[$][$][$][$][$][$][$][$][$][$][$][$][$][$][$][$]", "[$]")
+            Dim hostedPaymentsAccountId As String = Vinfo(0)
+            Dim Token As String = Vinfo(1)
+            Dim referenceNumber As String = Vinfo(2)
+            Dim currencyCode As String = Vinfo(3)
+            Dim email As String = Vinfo(4)
+            Dim billingFirstName As String = Vinfo(5)
+            Dim billingLastName As String = Vinfo(6)
+            Dim billingCustomerNumber As String = Vinfo(7)
+            Dim groupId As Integer = Utils.ObjectToInteger(Vinfo(8))
+            Dim amount As Decimal = Utils.ObjectToDec(Utils.GetConfigKey("PreAuthAmount", "1.0"))
+            Dim ErrMsg As String = ""
+
+            Dim Res As GroundpayResponse = GroundPayAPI.PreAuthByHostedPaymentsAccountId(hostedPaymentsAccountId, Token, referenceNumber, currencyCode, amount, email, billingFirstName, billingLastName, billingCustomerNumber, groupId)
+            resultStr = JsonConvert.SerializeObject(Res)
+
+            log.Info("resultStr: " & ProjectTools.Encrypt(resultStr, False))
+            LogToFile("PreAuthByHostedPaymentsAccountId", hostedPaymentsAccountId, TokenizedParams, ProjectTools.Encrypt(resultStr, False))
+        Catch Exp As Exception
+            log.Error(Exp)
+        End Try
+        writer.Write(resultStr)
+
+
+        writer.Flush()
+        WebOperationContext.Current.OutgoingResponse.ContentType = "application/json; charset=utf-8"
+        memoryStream.Position = 0
+        Return memoryStream
+
+
+    End Function
+    <OperationContract()>
+    Function UpdateToken(ByVal TokenizedParams As String) As Stream
+        Dim resultStr As String = "{}"
+
+        Dim memoryStream As New MemoryStream()
+        Dim writer As New StreamWriter(memoryStream)
+        Try
+
+            Dim ResStr As String = ProjectTools.DecryptParamsDataByAES256(TokenizedParams, "", True)
+            Dim Vinfo() As String = Split(ResStr & "[$][$][$][$][$][$][$][$][$][$][$][$][$][$][$][$]", "[$]")
+            Dim cardLastF As String = Vinfo(0)
+            Dim DefaultCard As String = Vinfo(1)
+            Dim BillingCustomerNumber As String = Vinfo(2)
+            Dim cardExpMonth As String = Vinfo(3)
+            Dim cardExpYear As String = Vinfo(4)
+            Dim cardAuthorizationCaptureMode As String = Vinfo(5)
+            Dim cardRegistrationFlow As String = Vinfo(6)
+            Dim groupId As String = Vinfo(7)
+            resultStr = GroundPayAPI.UpdateToken(cardLastF, DefaultCard, BillingCustomerNumber, CInt(cardExpMonth), CInt(cardExpYear), cardAuthorizationCaptureMode, cardRegistrationFlow, groupId)
+            LogToFile("UpdateToken", cardLastF, TokenizedParams, ProjectTools.Encrypt(resultStr, False))
+            writer.WriteLine(resultStr)
+            writer.Flush()
+        Catch Exp As Exception
+            log.Error(Exp)
+        End Try
+        WebOperationContext.Current.OutgoingResponse.ContentType = "application/json; charset=utf-8"
+        memoryStream.Position = 0
+
+        Return memoryStream
+    End Function
+
+
+    Private Sub LogToFile(ByVal sFunc As String, ByVal sCustCode As String, ByVal TokenizedParams As String, ByVal jsonResponse As String)
+
+        Dim LogPath As String = ConfigurationManager.AppSettings("LogPath")
+
+        Dim folderPath As String = Path.Combine(LogPath & "\", sCustCode, DateTime.Now.ToString("MMddyyyy"))
+        Dim logFilename As String = sFunc & "_" & DateTime.Now.ToString("MMddyyyyHHmmss") & ".txt"
+        Dim logFileAbsolute As String = Path.Combine(folderPath, logFilename)
+
+        Try
+
+            ' Ensure the folder exists
+            If Not Directory.Exists(folderPath) Then
+                Directory.CreateDirectory(folderPath)
+            End If
+
+            ' Create a StreamWriter to write to the log file
+            Using writer As New StreamWriter(logFileAbsolute, True)
+
+                writer.WriteLine("Timestamp: " & DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+                writer.WriteLine("TokenizedParams: " & TokenizedParams)
+                writer.WriteLine("jsonResponse: " & jsonResponse)
+
+                writer.WriteLine(New String("-"c, 50))
+            End Using
+        Catch Exp As Exception
+            log.Error(Exp)
+        End Try
+
+    End Sub
+End Class
