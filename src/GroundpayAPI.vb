@@ -269,11 +269,10 @@ Public Class GroundPayAPI
                 If sConnection = "" Then
                     sConnection = Functions.GetConnectStringByCustCode(sCustCodeOld)
                 End If
-                ' Assigning the integer 0 to a String gives "0", which is the owner ID sent with
-                ' the request.
+                ' The owner ID sent is "0" unless type 0 with a trip other than "0" looks it up.
                 Dim sOwnerID As String = 0
                 If type = 0 And sTripOld <> "0" Then
-                    Functions.GetOwnerIDByTripID(sConnection, sTripOld)
+                    sOwnerID = Functions.GetOwnerIDByTripID(sConnection, sTripOld)
                 End If
                 ' The body holds only the account ID unless the fourth field is non-empty, in
                 ' which case it also carries customerID. For example, fields "ABC[$]55[$]H1[$]77"

@@ -1,11 +1,11 @@
 Imports Microsoft.VisualBasic
 
 Public Class LCDecrypt
-    Private Const PassPhrase As String = "PLACEHOLDER_PASSPHRASE"    ' can be any string
-    Private Const SaltValue As String = "PLACEHOLDER_SALT"        ' can be any string
-    Private Const hashAlgorithm As String = "SHA1"             ' can be "MD5"
-    Private Const passwordIterations As Integer = 2                  ' can be any number
-    Private Const initVector As String = "PLACEHOLDER_IV16" ' must be 16 bytes
+    Friend Const PassPhrase As String = "PLACEHOLDER_PASSPHRASE"    ' can be any string
+    Friend Const SaltValue As String = "PLACEHOLDER_SALT"        ' can be any string
+    Friend Const hashAlgorithm As String = "SHA1"             ' can be "MD5"
+    Friend Const passwordIterations As Integer = 2                  ' can be any number
+    Friend Const initVector As String = "PLACEHOLDER_IV16" ' must be 16 bytes
     Private Const keySize As Integer = 256                ' can be 192 or 128
 
     Public Shared Function Encrypt(ByVal plainText As String) As String
