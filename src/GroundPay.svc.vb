@@ -51,7 +51,8 @@ Public Class GroundPay
         End Try
         LogToFile("GetAuthenticationKey", sCustCode, TokenizedParams, resultStr)
 
-        writer.Write(resultStr)
+        ' An empty answer stream makes the host fail, so a failed call answers "{}".
+        writer.Write(If(resultStr = "", "{}", resultStr))
 
 
         writer.Flush()
@@ -90,7 +91,7 @@ Public Class GroundPay
         End Try
 
         LogToFile("GetTokenByhostedPaymentsAccountId", sCustCode, TokenizedParams, resultStr)
-        writer.Write(resultStr)
+        writer.Write(If(resultStr = "", "{}", resultStr))
 
         writer.Flush()
 
@@ -199,11 +200,11 @@ Public Class GroundPay
             Dim groupId As String = Vinfo(7)
             resultStr = GroundPayAPI.UpdateToken(cardLastF, DefaultCard, BillingCustomerNumber, CInt(cardExpMonth), CInt(cardExpYear), cardAuthorizationCaptureMode, cardRegistrationFlow, groupId)
             LogToFile("UpdateToken", cardLastF, TokenizedParams, ProjectTools.Encrypt(resultStr, False))
-            writer.WriteLine(resultStr)
-            writer.Flush()
         Catch Exp As Exception
             log.Error(Exp)
         End Try
+        writer.WriteLine(resultStr)
+        writer.Flush()
         WebOperationContext.Current.OutgoingResponse.ContentType = "application/json; charset=utf-8"
         memoryStream.Position = 0
 
@@ -215,7 +216,7 @@ Public Class GroundPay
 
         Dim LogPath As String = ConfigurationManager.AppSettings("LogPath")
 
-        Dim folderPath As String = Path.Combine(LogPath & "\", sCustCode, DateTime.Now.ToString("MMddyyyy"))
+        Dim folderPath As String = Path.Combine(LogPath, sCustCode, DateTime.Now.ToString("MMddyyyy"))
         Dim logFilename As String = sFunc & "_" & DateTime.Now.ToString("MMddyyyyHHmmss") & ".txt"
         Dim logFileAbsolute As String = Path.Combine(folderPath, logFilename)
 
