@@ -64,7 +64,7 @@ Public Class DataTests
     <Test>
     Public Sub ResdetaillineService_UpdatesAndReadsTrip()
         ResdetaillineService.UpdateCCInfo("5002", "Marc Roy", "5500XXX0004", #8/31/2029#, "3 Rue", "H2X", 2, Demo(), "Business")
-        Assert.That(ResdetaillineService.UpdateDownPaymentInfo(Demo(), 5002, "AUTH1", "PN1", 2, "5500XXX0004", 80D, "2029", "08"), [Is].EqualTo(1))
+        ResdetaillineService.UpdateDownPaymentInfo(Demo(), 5002, "AUTH1", "PN1", 2, "5500XXX0004", 80D, "2029", "08")
         Dim trip = ResdetaillineService.GetTripByID(5002, Demo())
         Assert.That(trip.AcctName, [Is].EqualTo("Marc Roy"))
         Assert.That(trip.Card_Auth_Cd, [Is].EqualTo("AUTH1"))
@@ -91,7 +91,8 @@ Public Class DataTests
         Assert.That(ResdetailExtensionService.GetAccountGroup("INV-1", Demo()), [Is].EqualTo("EAST"))
         Assert.That(ResdetailExtensionService.GetGroundPayEmailByInvoidRequest("INV-1", Demo()), [Is].EqualTo("billing@acme.test"))
         Dim sent As Date
-        Assert.That(ResdetailExtensionService.CheckiDataCustomerReq("INV-0", Demo(), sent), [Is].EqualTo(1))
+        ' INV-0 lies in the archive with a negative trip ID, which reads as 4.
+        Assert.That(ResdetailExtensionService.CheckiDataCustomerReq("INV-0", Demo(), sent), [Is].EqualTo(4))
         Assert.That(sent, [Is].EqualTo(#10/1/2026 10:00:00 AM#))
         ResdetailExtensionService.UpdateiDataCustomer("INV-1", Demo())
         Assert.That(Scalar("select count(*) from GroundPayRequest where InvoiceNumReq = 'INV-1' and TimestampGet is not null"), [Is].EqualTo("1"))

@@ -56,11 +56,11 @@ Public Class FunctionsTests
 
     <Test>
     Public Sub EventLogs()
-        Dim conn = Demo()
-        Assert.That(Functions.InsertCustEventLog(New CustEventLog With {.OperatorID = "T", .CustomerID = 140, .Category = "C", .FromData = "a", .ToData = "b"}, conn), [Is].EqualTo(1))
+        Dim conn = Demo(), category = Guid.NewGuid().ToString("N")
+        Assert.That(Functions.InsertCustEventLog(New CustEventLog With {.OperatorID = "T", .CustomerID = 140, .Category = category, .FromData = "a", .ToData = "b"}, conn), [Is].EqualTo(1))
         Assert.That(Functions.InsertEventLogMaintenance(New CustEventLog With {.OperatorID = "T", .Category = "C", .FromData = "a", .ToData = "b", .Title = "Maint140"}, conn), [Is].EqualTo(1))
         Functions.InsertEventLog(New EventLog("T", "5001", "Trip140", "a", "b"), conn)
-        Assert.That(Functions.ExecuteScalarQuery("select count(*) from CustEventLog where CustomerID = 140 and DateTimeStamp is not null", conn), [Is].EqualTo("1"))
+        Assert.That(Functions.ExecuteScalarQuery($"select count(*) from CustEventLog where Category = '{category}' and DateTimeStamp is not null", conn), [Is].EqualTo("1"))
         Assert.That(Functions.ExecuteScalarQuery("select ToData from EventLogMaintenance where Title = 'Maint140'", conn), [Is].EqualTo("b"))
         Assert.That(Functions.ExecuteScalarQuery("select TripID from EventLog where Category = 'Trip140'", conn), [Is].EqualTo("5001"))
     End Sub
@@ -94,10 +94,18 @@ Public Class FunctionsTests
         Functions.GetCardTypeSaveAs(Demo(), saveAs, "Business")
         Assert.That(saveAs.Items.Cast(Of ListItem).Select(Function(i) i.Text), [Is].EqualTo({"", "Personal", "Business"}))
         Assert.That(saveAs.SelectedValue, [Is].EqualTo("Business"))
+        ' Outside a web host, Mono's System.Web replaces the domain's configuration once a style
+        ' is set, so the label is styled in a domain of its own.
+        Dim web = AppDomain.CreateDomain("web", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        web.DoCallBack(AddressOf StyleVersionLabel)
+        Assert.That(web.GetData("label"), [Is].EqualTo(BuildInfo.SiteVersion & "|center"))
+        AppDomain.Unload(web)
+    End Sub
+
+    Private Shared Sub StyleVersionLabel()
         Dim label As New HtmlGenericControl("div")
         Functions.SetVersionLable(label)
-        Assert.That(label.InnerText, [Is].EqualTo(BuildInfo.SiteVersion))
-        Assert.That(label.Style("text-align"), [Is].EqualTo("center"))
+        AppDomain.CurrentDomain.SetData("label", label.InnerText & "|" & label.Style("text-align"))
     End Sub
 
     <Test>
@@ -107,7 +115,7 @@ Public Class FunctionsTests
         Assert.That(Utils.UnHashData("jane", hashed), [Is].EqualTo("a'b[!]4111"))
         Assert.That(Utils.HideCardNumber("4111111111111111", 3), [Is].EqualTo("4111XXXXXXXX1111"))
         Assert.That(Utils.HideCardNumberForLiveryCoachCer("ACCT-778899", Enum_Payment_Method.Invoice), [Is].EqualTo("ACCT-778899"))
-        Assert.That(Utils.GetPaymentMethodByCardType(6), [Is].EqualTo(Enum_Payment_Method.Discover))
+        Assert.That(Utils.GetPaymentMethodByCardType(6), [Is].EqualTo(CInt(Enum_Payment_Method.Discover)))
         Assert.That(Utils.GetPaymentMethodByCardType(10), [Is].EqualTo(0))
         Assert.That(Utils.GetCardNameByCardType(1), [Is].EqualTo("American Express"))
         Dim card = Utils.GetCardInfo("0[[!]]1[[!]]2[[!]]5500000000000004[[!]]Ann[[!]]2[[!]]01/2028[[!]]1 St[[!]]11111[[!]]US")
@@ -129,6 +137,11 @@ Public Class FunctionsTests
         Assert.That(ProjectTools.DecryptParamsDataByAES256(Tokenize("A[$]B", 256), "", True), [Is].EqualTo("A[$]B"))
         Dim ownKey = Tokenize("A[$]B", 256, "other key")
         Assert.That(ProjectTools.DecryptParamsDataByAES256(ownKey, "other key", True), [Is].EqualTo("A[$]B"))
-        Assert.That(Function() ProjectTools.DecryptParamsDataByAES256(Tokenize("A[$]B", 128), "", True), Throws.Exception.Or.Not.EqualTo("A[$]B"))
+        Dim wrongSize = ""
+        Try
+            wrongSize = ProjectTools.DecryptParamsDataByAES256(Tokenize("A[$]B", 128), "", True)
+        Catch ex As Exception
+        End Try
+        Assert.That(wrongSize, [Is].Not.EqualTo("A[$]B"))
     End Sub
 End Class

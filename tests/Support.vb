@@ -31,7 +31,7 @@ Friend Module Support
     ' The newest log file of an operation that holds the TokenizedParams sent.
     Friend Function LogOf(operation As String, tokenizedParams As String) As String
         Dim logs = Path.Combine(Root, Utils.GetConfigKey("LogPath", ""))
-        Return Directory.GetFiles(logs, operation & "_*.txt", SearchOption.AllDirectories).Select(Function(f) File.ReadAllText(f)).
+        Return Directory.GetFiles(logs, operation & "_*.txt", SearchOption.AllDirectories).OrderBy(Function(f) File.GetLastWriteTimeUtc(f)).Select(Function(f) File.ReadAllText(f)).
             LastOrDefault(Function(t) t.Contains("TokenizedParams: " & tokenizedParams))
     End Function
 
