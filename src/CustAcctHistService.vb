@@ -382,6 +382,8 @@ Public Class CustAcctHistService
             ' label, and index 15 holds the country code.
             Dim sData() As String = sCardInfoWebbooking.Split(New String() {"[!]"}, StringSplitOptions.None)
             If sData.Length > 11 Then
+                ' 12 or 13 fields are padded to 14 so that the save-as label has its place.
+                If sData.Length < 14 Then ReDim Preserve sData(13)
                 sData(3) = sNameOnAccount
                 sData(13) = sSaveAs
                 ' The expiry is stored as text in MM/yyyy form. For example, a date in March 2027
@@ -396,6 +398,8 @@ Public Class CustAcctHistService
                 End If
             End If
 
+            ' Fewer than 14 fields are first padded with empty fields to 14.
+            If sData.Length < 14 Then ReDim Preserve sData(13)
             Dim sNewCardInfo = String.Join("[!]", sData)
             Dim sHashDefault = ""
             ' Pads short strings so that the country code lands at index 15. With 15 fields, the

@@ -335,9 +335,7 @@ Public Class DepositService
                     cmd.Parameters.AddWithValue("@TripID", deposit.TripID)
                     cmd.Parameters.AddWithValue("@PayMethod", deposit.PayMethod)
                     cmd.Parameters.AddWithValue("@Amount", deposit.Amount)
-                    ' Description is the only value passed through Utils.EscQuote before binding;
-                    ' the other strings go in as they are.
-                    cmd.Parameters.AddWithValue("@Description", Utils.EscQuote(deposit.Description))
+                    cmd.Parameters.AddWithValue("@Description", deposit.Description)
                     cmd.Parameters.AddWithValue("@PNRef", deposit.PNRef)
                     cmd.Parameters.AddWithValue("@AuthCode", deposit.AuthCode)
                     cmd.Parameters.AddWithValue("@Refunded", deposit.Refunded)

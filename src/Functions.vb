@@ -106,16 +106,14 @@ Public Class Functions
                             sConnectString = sConnectStringTemplate.Replace("[DatabaseIP]", sGDSIPPrimary).Replace("[Catalog]", sConnectDBNameGDSIPPrimary)
                             If CheckDatabaseConnection(sConnectString) Then
                                 Return sConnectString
-                            Else
-                                ' The secondary is compared with the primary, not with the main
-                                ' server. If the primary equals the main server, this branch is
-                                ' never reached and the secondary is never tried.
-                                If sGDSIPSecondary <> sGDSIPPrimary Then
-                                    sConnectString = sConnectStringTemplate.Replace("[DatabaseIP]", sGDSIPSecondary).Replace("[Catalog]", sConnectDBNameGDSIPSecondary)
-                                    If CheckDatabaseConnection(sConnectString) Then
-                                        Return sConnectString
-                                    End If
-                                End If
+                            End If
+                        End If
+                        ' The secondary is compared with the primary, not with the main server;
+                        ' it is also tried when the primary was skipped as equal to the main one.
+                        If sGDSIPSecondary <> sGDSIPPrimary Then
+                            sConnectString = sConnectStringTemplate.Replace("[DatabaseIP]", sGDSIPSecondary).Replace("[Catalog]", sConnectDBNameGDSIPSecondary)
+                            If CheckDatabaseConnection(sConnectString) Then
+                                Return sConnectString
                             End If
                         End If
                     End If
@@ -169,8 +167,8 @@ Public Class Functions
     ''' Fills the ByRef outputs with gateway username, password, merchant and host for an owner.
     ''' Decrypted "System" options from lcOption take priority for username and password. The
     ''' owner's VeriSignList record supplies the host, the merchant, and the credentials only where
-    ''' the options gave nothing. All errors are swallowed without logging, so outputs can stay at
-    ''' the values the caller passed in.
+    ''' the options gave nothing. Errors are logged and swallowed, so outputs can stay at the values
+    ''' the caller passed in.
     ''' </summary>
     Public Shared Sub GetGroundPayInfo(sConnection As String, sOwner As String, ByRef sUsername As String, ByRef sPassword As String, ByRef sMerchant As String, ByRef sGroundPayHost As String)
 
@@ -207,13 +205,14 @@ Public Class Functions
 
 
         Catch ex As Exception
+            log.Error(ex)
         End Try
 
     End Sub
 
     ''' <summary>
     ''' Returns the raw NameValue of the VeriSignList option for an owner, or "" when there is no
-    ''' row or on a logged error. Owner "0" reads the option named "VeriSignList"; any other owner,
+    ''' row or on a logged error. Owner "0" or "" reads the option named "VeriSignList"; any other owner,
     ''' for example "5", reads "VeriSignList5". If several rows match, the last one read wins.
     ''' </summary>
     Public Shared Function getVeriSignListInfo(sConnection As String, sOwner As String) As String
@@ -222,7 +221,7 @@ Public Class Functions
 
             Using connection As New SqlConnection(sConnection)
                 connection.Open()
-                Dim strSQL As String = "SELECT Name, NameOption, NameValue, OwnerID, description FROM LcOption WHERE Name = 'defaultconfigs' and NameOption = 'VeriSignList" & IIf(sOwner <> 0, sOwner, "") & "'"
+                Dim strSQL As String = "SELECT Name, NameOption, NameValue, OwnerID, description FROM LcOption WHERE Name = 'defaultconfigs' and NameOption = 'VeriSignList" & IIf(Val(sOwner) <> 0, sOwner, "") & "'"
                 Using table0Cmd As New SqlCommand(strSQL, connection)
                     Using dr0 As SqlDataReader = table0Cmd.ExecuteReader()
                         While dr0.Read()
@@ -562,7 +561,7 @@ Public Class Functions
                     ' token gives its middle 12. A token shorter than 8 characters, including the
                     ' default "", throws inside Substring; that error is logged and "" is
                     ' returned.
-                    sUrl = String.Format("/api/token/{0}/update", sTokenID.Trim().Substring(4, sTokenID.Length - 8))
+                    sUrl = String.Format("/api/token/{0}/update", sTokenID.Trim().Substring(4, sTokenID.Trim().Length - 8))
             End Select
         Catch ex As Exception
             log.Error(ex.ToString())
@@ -703,9 +702,9 @@ Public Class Functions
                     End If
                 End Using
             End Using
-            ' A blank selection falls back to "US". With iType 0 that default is compared against
-            ' display names, so it selects only an item whose name is exactly "US".
-            If sCountryCodeSelected = "" Then sCountryCodeSelected = "US"
+            ' A blank selection falls back to the United States: its code "US" for iType 1, its
+            ' display name for iType 0, which compares display names.
+            If sCountryCodeSelected = "" Then sCountryCodeSelected = IIf(iType = 1, "US", "United States")
             If sCountryCodeSelected > "" Then
                 For Each it As ListItem In ddlCountry.Items
                     Dim strCountry = it.Text
@@ -1253,8 +1252,8 @@ Public Class Functions
                             Do While dr.Read()
                                 ky = dr.Item("Name").ToString
                                 ' The text after the last "Policy" is converted to Integer. A
-                                ' non-numeric suffix throws, and the method returns "" because
-                                ' PolicyInfo is set only after the loop finishes.
+                                ' non-numeric suffix throws, is logged, and the method returns ""
+                                ' because PolicyInfo is set only after the loop finishes.
                                 key = ky.Substring(ky.LastIndexOf("Policy") + 6)
                                 ' Item assignment overwrites on a repeated number, so with
                                 ' duplicates the last row read is the one kept.
@@ -1279,6 +1278,7 @@ Public Class Functions
             PolicyInfo = policiesText.ToString
 
         Catch ex As Exception
+            log.Error(ex)
         End Try
         Return PolicyInfo
     End Function

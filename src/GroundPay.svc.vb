@@ -17,6 +17,7 @@ Imports System.ServiceModel.Activation
 Public Class GroundPay
 
     Private Shared ReadOnly log As ILog = LogManager.GetLogger(Reflection.MethodBase.GetCurrentMethod().DeclaringType)
+    Private Shared ReadOnly LogFileLock As New Object()
 
 
     <OperationContract()>
@@ -40,16 +41,18 @@ Public Class GroundPay
                     Using reader As New StreamReader(responseStream)
                         Dim errorResponse As String = reader.ReadToEnd()
 
-                        resultStr = "{""error"": """ & errorResponse & """}"
+                        resultStr = "{""error"": " & JsonConvert.ToString(errorResponse) & "}"
                     End Using
                 End Using
+            Else
+                resultStr = "{""error"": " & JsonConvert.ToString(Exp.Message) & "}"
             End If
 
         Catch Exp As Exception
-            resultStr = "{""error"": """ & Exp.Message & """}"
+            resultStr = "{""error"": " & JsonConvert.ToString(Exp.Message) & "}"
 
         End Try
-        LogToFile("GetAuthenticationKey", sCustCode, TokenizedParams, resultStr)
+        LogToFile("GetAuthenticationKey", sCustCode, TokenizedParams, ProjectTools.Encrypt(resultStr, False))
 
         ' An empty answer stream makes the host fail, so a failed call answers "{}".
         writer.Write(If(resultStr = "", "{}", resultStr))
@@ -80,17 +83,19 @@ Public Class GroundPay
                     Using reader As New StreamReader(responseStream)
                         Dim errorResponse As String = reader.ReadToEnd()
 
-                        resultStr = "{""error"": """ & errorResponse & """}"
+                        resultStr = "{""error"": " & JsonConvert.ToString(errorResponse) & "}"
                     End Using
                 End Using
+            Else
+                resultStr = "{""error"": " & JsonConvert.ToString(Exp.Message) & "}"
             End If
 
         Catch Exp As Exception
-            resultStr = "{""error"": """ & Exp.Message & """}"
+            resultStr = "{""error"": " & JsonConvert.ToString(Exp.Message) & "}"
 
         End Try
 
-        LogToFile("GetTokenByhostedPaymentsAccountId", sCustCode, TokenizedParams, resultStr)
+        LogToFile("GetTokenByhostedPaymentsAccountId", sCustCode, TokenizedParams, ProjectTools.Encrypt(resultStr, False))
         writer.Write(If(resultStr = "", "{}", resultStr))
 
         writer.Flush()
@@ -129,6 +134,7 @@ Public Class GroundPay
             LogToFile("ProcessGetClearTextToken", groupId, TokenizedParams, ProjectTools.Encrypt(resultStr, False))
         Catch Exp As Exception
             log.Error(Exp)
+            resultStr = "{""error"": " & JsonConvert.ToString(Exp.Message) & "}"
         End Try
         writer.Write(resultStr)
 
@@ -169,6 +175,7 @@ Public Class GroundPay
             LogToFile("PreAuthByHostedPaymentsAccountId", hostedPaymentsAccountId, TokenizedParams, ProjectTools.Encrypt(resultStr, False))
         Catch Exp As Exception
             log.Error(Exp)
+            resultStr = "{""error"": " & JsonConvert.ToString(Exp.Message) & "}"
         End Try
         writer.Write(resultStr)
 
@@ -202,6 +209,7 @@ Public Class GroundPay
             LogToFile("UpdateToken", cardLastF, TokenizedParams, ProjectTools.Encrypt(resultStr, False))
         Catch Exp As Exception
             log.Error(Exp)
+            resultStr = "{""error"": " & JsonConvert.ToString(Exp.Message) & "}"
         End Try
         writer.WriteLine(resultStr)
         writer.Flush()
@@ -227,15 +235,18 @@ Public Class GroundPay
                 Directory.CreateDirectory(folderPath)
             End If
 
-            ' Create a StreamWriter to write to the log file
-            Using writer As New StreamWriter(logFileAbsolute, True)
+            ' Create a StreamWriter to write to the log file; calls within the same second share
+            ' the file, so one call at a time writes to it.
+            SyncLock LogFileLock
+                Using writer As New StreamWriter(logFileAbsolute, True)
 
-                writer.WriteLine("Timestamp: " & DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"))
-                writer.WriteLine("TokenizedParams: " & TokenizedParams)
-                writer.WriteLine("jsonResponse: " & jsonResponse)
+                    writer.WriteLine("Timestamp: " & DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+                    writer.WriteLine("TokenizedParams: " & TokenizedParams)
+                    writer.WriteLine("jsonResponse: " & jsonResponse)
 
-                writer.WriteLine(New String("-"c, 50))
-            End Using
+                    writer.WriteLine(New String("-"c, 50))
+                End Using
+            End SyncLock
         Catch Exp As Exception
             log.Error(Exp)
         End Try

@@ -315,14 +315,12 @@ Public Class GroundPayAPI
         Try
 
             Dim param As String = ProjectTools.DecryptParamsDataByAES(TokenizedParams, "", True)
-            ' There is no padding here, so input with only two fields passes the Length check and
-            ' then throws on listParams(2); that lands in the catch block and returns an empty
-            ' string.
+            ' Input with only two fields has no type, which then reads as 0.
             Dim listParams As String() = Split(param, "[$]")
             If listParams.Length > 1 Then
                 Dim sCustCodeOld As String = listParams(0)
                 Dim sTripOld As String = listParams(1)
-                Dim type As Integer = Utils.ObjectToInteger(listParams(2))
+                Dim type As Integer = Utils.ObjectToInteger(If(listParams.Length > 2, listParams(2), ""))
                 If sConnection = "" Then
                     sConnection = Functions.GetConnectStringByCustCode(sCustCodeOld)
                 End If
@@ -452,7 +450,7 @@ Public Class GroundPayAPI
             Dim sSql As String = "select distinct FirstTripID, CustomerAcct, GroupInvoiceNum, GroundPayUUID, GroundPayAmountPaid, TimestampSent, InvoiceID "
             sSql = $"{sSql} , (select top 1 CustomerAcct + ':' + Account_Group from Grouped_InvoicesArchive where TripID = GroundPayAccountsReceivable.FirstTripID) CustFullName "
             sSql = $"{sSql}  , (select top 1 InvoiceDate from Grouped_InvoicesArchive where TripID = GroundPayAccountsReceivable.FirstTripID) InvoiceDate "
-            sSql = $"{sSql} , (case when isnull((select 1 from Grouped_InvoicesArchive where TripID = GroundPayAccountsReceivable.FirstTripID), 0) = 1 then 1 else 0 end ) IsArchived "
+            sSql = $"{sSql} , (case when isnull((select top 1 1 from Grouped_InvoicesArchive where TripID = GroundPayAccountsReceivable.FirstTripID), 0) = 1 then 1 else 0 end ) IsArchived "
             ' The trip ID is an Integer, so interpolating it can only insert digits and a sign.
             sSql = $"{sSql}  from GroundPayAccountsReceivable where isnull(GroundPayStatus,0) = 0 And TimestampGetStatus Is null and FirstTripID = {iTripID}"
 

@@ -38,7 +38,7 @@ Public Class InvoiceRequestService
                             oRet.Customer_Address1 = dr("Customer_Address1").ToString
                             ' The due date is not wrapped in ISNULL, so it is tested for DBNull
                             ' first, because Convert.ToDateTime would throw on a DBNull value.
-                            oRet.invoiceInfo_dueDate = If(IsDBNull(dr("invoiceInfo_dueDate")), Nothing, Convert.ToDateTime(dr("invoiceInfo_dueDate")))
+                            oRet.invoiceInfo_dueDate = If(IsDBNull(dr("invoiceInfo_dueDate")), CType(Nothing, Date?), Convert.ToDateTime(dr("invoiceInfo_dueDate")))
                         End If
                     End Using
                 End Using

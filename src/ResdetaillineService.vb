@@ -3,8 +3,8 @@
 ' reader, already positioned on the first row, to CreateResDetailLineFromReader, which copies each
 ' non-null column into the object. UpdateCCInfo and UpdateDownPaymentInfo each open their own
 ' connection and run a single UPDATE keyed on the trip ID. The methods keep no state between calls
-' except the shared logger. The read path logs and rethrows errors, while both update methods log
-' and swallow them.
+' except the shared logger. The read path and UpdateCCInfo log and rethrow errors, while
+' UpdateDownPaymentInfo logs them and returns 0.
 Imports System.Data.SqlClient
 Imports System.Reflection
 Imports System.Runtime.Serialization.Formatters
@@ -30,7 +30,7 @@ Public Class ResdetaillineService
     ''' passed on to the caller. A mapping failure is logged twice, once in
     ''' CreateResDetailLineFromReader and once here.
     ''' </summary>
-    Public Shared Function GetTripByID(tripID As Integer, sConnectString As String, Optional iType As Integer = 0) As ResDetailLine
+    Public Shared Function GetTripByID(tripID As Integer, sConnectString As String, Optional ByRef iType As Integer = 0) As ResDetailLine
         Dim reSDetail As ResDetailLine = Nothing
 
         Try
@@ -76,8 +76,8 @@ Public Class ResdetaillineService
     ''' <summary>
     ''' Overwrites the card name, account, expiry, street, zip, payment method and card type on the
     ''' row with this trip ID. When sCardType is omitted, the column is set to an empty string
-    ''' rather than left as it was. The method returns nothing, and any failure is logged and not
-    ''' rethrown, so a caller cannot tell whether the update happened.
+    ''' rather than left as it was. The method returns nothing; any failure is logged and rethrown
+    ''' to the caller.
     ''' </summary>
     Public Shared Sub UpdateCCInfo(sTripID As String, sAcctName As String, sCustomerAcct As String, card_ExpDt As Date, sCardStreet As String, sCardZip As String, iPaymentMethod As Integer, sConnectString As String, Optional sCardType As String = "")
         Try
@@ -105,7 +105,7 @@ Public Class ResdetaillineService
                     ' AddWithValue infers each SQL type from the .NET value: a String becomes
                     ' nvarchar, a Date becomes datetime and an Integer becomes int. A string
                     ' argument that is Nothing gives a parameter with no value, which SQL Server
-                    ' rejects as not supplied; that error is logged below.
+                    ' rejects as not supplied; that error is logged and rethrown below.
                     command.Parameters.AddWithValue(param.Key, param.Value)
                 Next
                 ' The affected-row count is discarded, so a trip ID that matches no row completes
@@ -117,6 +117,7 @@ Public Class ResdetaillineService
             ' The whole exception object is logged, unlike the read path, which logs only the
             ' message.
             log.Error(ex)
+            Throw
         End Try
     End Sub
     ''' <summary>
@@ -248,8 +249,8 @@ Public Class ResdetaillineService
     ''' <summary>
     ''' Records a completed down payment for a trip. It stores the auth code, the reference, the
     ''' payment method, the account and an expiry date built from the year and month strings. The
-    ''' method returns 0 whether or not the update succeeds, because iResult is never changed and
-    ''' errors are caught and logged here.
+    ''' method returns the number of rows updated, or 0 when the update fails; errors are caught and
+    ''' logged here.
     ''' </summary>
     Public Shared Function UpdateDownPaymentInfo(sConnectString As String, tripid As Integer, sCard_Auth_Cd As String, sPNReF As String, iPayMethod As Integer, sCustomerAcct As String, dAmount As Decimal, sCard_ExpYear As String, sCard_ExpMonth As String) As Integer
         Dim iResult As Integer = 0
@@ -278,17 +279,15 @@ Public Class ResdetaillineService
                 sCommand.Parameters.AddWithValue("@Amount", dAmount)
                 sCommand.Parameters.AddWithValue("@Card_ExpDt", dExpDate)
                 sCommand.Parameters.AddWithValue("@TripID", tripid)
-                ' As in UpdateCCInfo, the affected-row count is discarded, so a trip ID with no
-                ' row completes quietly without any change.
-                sCommand.ExecuteNonQuery()
+                ' A trip ID with no row updates nothing and returns 0.
+                iResult = sCommand.ExecuteNonQuery()
                 SQLConnection.Close()
 
             End Using
 
 
         Catch ex As Exception
-            ' The exception is logged and not rethrown, so execution falls through to return 0
-            ' just as it does on success.
+            ' The exception is logged and not rethrown, so execution falls through to return 0.
             log.Error(ex)
 
         End Try

@@ -108,8 +108,13 @@ Public Class RijndaelAlgorithm
         Dim plainTextBytes As Byte()
         ReDim plainTextBytes(cipherTextBytes.Length)
 
+        ' Read may return fewer bytes than asked, so it is repeated until the stream ends.
         Dim decryptedByteCount As Integer
-        decryptedByteCount = cryptoStream.Read(plainTextBytes, 0, plainTextBytes.Length)
+        Dim readCount As Integer
+        Do
+            readCount = cryptoStream.Read(plainTextBytes, decryptedByteCount, plainTextBytes.Length - decryptedByteCount)
+            decryptedByteCount += readCount
+        Loop While readCount > 0
 
         memoryStream.Close()
         cryptoStream.Close()

@@ -201,7 +201,8 @@ Public Class Utils
             formats(7) = "MM/dd/yyyy HH:mm"
             formats(8) = "M/dd/yyyy hh:mm:ss tt"
             If Utils.IsNull(argOrg) = False Then
-                Return CDate(argOrg)
+                If IsDate(argOrg) Then Return CDate(argOrg)
+                Return DateTime.ParseExact(argOrg.ToString(), formats, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None)
             End If
         Catch ex As Exception
             Return DateTime.MinValue
@@ -291,7 +292,8 @@ Public Class Utils
             End If
         Catch ex As Exception
         End Try
-        Return captchaEnabled
+        ' Numbers convert as before; any other word that is not a boolean keeps the default, True.
+        Return Not IsNumeric(captchaEnabled) OrElse CBool(captchaEnabled)
     End Function
 
     ''' <summary>
@@ -342,6 +344,7 @@ Public Class Utils
             oHist.GroundPay_CountryCode = arr(9)
         Catch ex As Exception
             log.Error(ex.ToString())
+            oHist = Nothing
         End Try
         Return oHist
     End Function
@@ -433,7 +436,7 @@ Public Class Utils
                 End Using
             End Using
         Catch ex As Exception
-
+            log.Error(ex)
         End Try
         Return sPaymentName
     End Function

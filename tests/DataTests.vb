@@ -40,6 +40,11 @@ Public Class DataTests
         Assert.That(saved(7), [Is].EqualTo("03/2027"))
         Assert.That(saved(13), [Is].EqualTo("Business"))
         Assert.That(saved(15), [Is].EqualTo("US"))
+        ' A string of 12 fields gets the card fields too, and the country code at index 15.
+        CustAcctHistService.UpdateDefaultWebBookingInfo(121, Utils.HashData("121", "A[!]B[!]Visa[!]Old Name[!]4[!]5[!]6[!]01/2027[!]1 Old St[!]11111[!]10[!]11"), Demo())
+        CustAcctHistService.SaveCardInfoFromWebDefaultBooking(Demo(), "3", "New Name", #3/1/2027#, "9 Oak", "60601", "CA", "Business", True, "121")
+        saved = Utils.GetStringCardInfoFromWebDefaultBooking("121", Demo()).Split({"[!]"}, StringSplitOptions.None)
+        Assert.That({saved(3), saved(13), saved(15)}, [Is].EqualTo({"New Name", "Business", "CA"}))
     End Sub
 
     <Test>
@@ -64,12 +69,17 @@ Public Class DataTests
     <Test>
     Public Sub ResdetaillineService_UpdatesAndReadsTrip()
         ResdetaillineService.UpdateCCInfo("5002", "Marc Roy", "5500XXX0004", #8/31/2029#, "3 Rue", "H2X", 2, Demo(), "Business")
-        ResdetaillineService.UpdateDownPaymentInfo(Demo(), 5002, "AUTH1", "PN1", 2, "5500XXX0004", 80D, "2029", "08")
+        Assert.That(ResdetaillineService.UpdateDownPaymentInfo(Demo(), 5002, "AUTH1", "PN1", 2, "5500XXX0004", 80D, "2029", "08"), [Is].EqualTo(1))
+        Assert.That(ResdetaillineService.UpdateDownPaymentInfo(Demo(), 5002, "AUTH2", "PN2", 2, "5500XXX0004", 90D, "2029", "13"), [Is].EqualTo(0))
+        Assert.Throws(Of SqlClient.SqlException)(Sub() ResdetaillineService.UpdateCCInfo("5002", Nothing, "5500XXX0004", #8/31/2029#, "3 Rue", "H2X", 2, Demo()))
         Dim trip = ResdetaillineService.GetTripByID(5002, Demo())
         Assert.That(trip.AcctName, [Is].EqualTo("Marc Roy"))
         Assert.That(trip.Card_Auth_Cd, [Is].EqualTo("AUTH1"))
         Assert.That(trip.Down_Pay_Rec, [Is].EqualTo(80D))
         Assert.That(trip.PickUpDate, [Is].EqualTo(#1/5/2027 2:00:00 PM#))
+        Dim stage As Integer
+        ResdetaillineService.GetTripByID(5003, Demo(), stage)
+        Assert.That(stage, [Is].EqualTo(2))
     End Sub
 
     <Test>
@@ -112,6 +122,8 @@ Public Class DataTests
         Assert.That(req.Customer_Company, [Is].EqualTo("Acme Travel"))
         Assert.That(req.Customer_Email, [Is].EqualTo("billing@acme.test"))
         Assert.That(InvoiceRequestService.GetInvoiceRequestByTripID(1, Demo()), [Is].Null)
+        Assert.That(req.invoiceInfo_dueDate, [Is].EqualTo(#1/15/2027#))
+        Assert.That(InvoiceRequestService.GetInvoiceRequestByTripID(5003, Demo()).invoiceInfo_dueDate.HasValue, [Is].False)
     End Sub
 
     <Test>
@@ -119,5 +131,6 @@ Public Class DataTests
         Dim item As New TripBookProcessedHoldList With {.Sequence = 1, .ProcessedKey = "PK1", .LogDate = #12/24/2026#, .Caption = "Held", .LinkItem = "link", .OwnerID = 0, .TripID = 5001}
         Assert.That(TripBookProcessedHoldListService.Insert(item, Demo()), [Is].True)
         Assert.That(Scalar("select Caption from TripBookProcessedHoldList where ProcessedKey = 'PK1'"), [Is].EqualTo("Held"))
+        Assert.That(TripBookProcessedHoldListService.Insert(New TripBookProcessedHoldList With {.Sequence = 2, .ProcessedKey = "PK2", .LogDate = #12/24/2026#, .TripID = 5001}, Demo()), [Is].True)
     End Sub
 End Class

@@ -12,6 +12,8 @@ Public Class FunctionsTests
         Assert.That(Functions.CheckDatabaseConnection(demo), [Is].True)
         ' FAILOVER's first server port has nothing listening; its primary is the stand-in.
         Assert.That(Functions.GetConnectStringByCustCode("FAILOVER"), Does.StartWith("Data Source=127.0.0.1,14330;"))
+        ' FAILOVER2's primary is its first server; its secondary is the stand-in.
+        Assert.That(Functions.GetConnectStringByCustCode("FAILOVER2"), Does.StartWith("Data Source=127.0.0.1,14330;"))
         Assert.That(Functions.GetConnectStringByCustCode("NOSUCH"), [Is].EqualTo(""))
         Assert.That(Functions.GetConnectStringByCustCode("NODB"), [Is].EqualTo(""))
     End Sub

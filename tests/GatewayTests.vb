@@ -14,6 +14,8 @@ Public Class GatewayTests
         Assert.That(result.isSuccessful, [Is].True)
         Assert.That(result.amountDetails.approvedTotalAmount, [Is].EqualTo(10.0F))
         Assert.That(result.accountDetails.paymentAccountLast4, [Is].EqualTo("1111"))
+        ' Trip 5003 has no owner, so the default gateway list is used.
+        Assert.That(GroundPayAPI.PreAuth("DEMO", "120", "5003", CardToken(), 10D, "12 Main St", "62701", "US", "Jane Doe").isSuccessful, [Is].True)
     End Sub
 
     <Test>

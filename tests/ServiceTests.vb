@@ -9,14 +9,18 @@ Public Class ServiceTests
         Dim answer = Json(Post("GetAuthenticationKey", params))
         Assert.That(answer("authenticationKey").ToString(), Does.Match("^[0-9a-f-]{36}$"))
         Assert.That(answer("hostedPaymentsAccountId").ToString(), Does.StartWith("HPA"))
-        StringAssert.Contains(answer("authenticationKey").ToString(), LogOf("GetAuthenticationKey", params))
+        StringAssert.DoesNotContain(answer("authenticationKey").ToString(), LogOf("GetAuthenticationKey", params))
+        StringAssert.Contains(answer("authenticationKey").ToString(), LoggedResponse("GetAuthenticationKey", params))
+        ' The type field may be left out; it then reads as 0.
+        Assert.That(Json(Post("GetAuthenticationKey", Tokenize("DEMO[$]5001", 128)))("authenticationKey"), [Is].Not.Null)
     End Sub
 
     <Test>
-    Public Sub GetAuthenticationKey_TooFewFieldsOrBadParams_AnswersEmptyObject()
-        Assert.That(Post("GetAuthenticationKey", Tokenize("DEMO[$]5001", 128)), [Is].EqualTo("{}"))
-        Assert.That(Post("ProcessGetClearTextToken", "not-encrypted"), [Is].EqualTo("{}"))
-        Assert.That(Post("UpdateToken", "not-encrypted").Trim(), [Is].EqualTo("{}"))
+    Public Sub GetAuthenticationKey_TooFewFieldsOrBadParams_AnswersEmptyObjectOrError()
+        Assert.That(Post("GetAuthenticationKey", Tokenize("DEMO", 128)), [Is].EqualTo("{}"))
+        Assert.That(Json(Post("ProcessGetClearTextToken", "not-encrypted"))("error"), [Is].Not.Null)
+        Assert.That(Json(Post("PreAuthByHostedPaymentsAccountId", "not-encrypted"))("error"), [Is].Not.Null)
+        Assert.That(Json(Post("UpdateToken", "not-encrypted"))("error"), [Is].Not.Null)
     End Sub
 
     <Test>
@@ -26,7 +30,7 @@ Public Class ServiceTests
         Dim answer = Json(Post("GetTokenByhostedPaymentsAccountId", params))
         Assert.That(answer("hostedPaymentsAccountId").ToString(), [Is].EqualTo(account))
         Assert.That(answer("token").ToString(), Does.StartWith("TK"))
-        StringAssert.Contains(answer("token").ToString(), LogOf("GetTokenByhostedPaymentsAccountId", params))
+        StringAssert.Contains(answer("token").ToString(), LoggedResponse("GetTokenByhostedPaymentsAccountId", params))
     End Sub
 
     <Test>
@@ -36,9 +40,7 @@ Public Class ServiceTests
         Assert.That(answer("accountDetails")("paymentAccountLast4").ToString(), [Is].EqualTo("0004"))
         Assert.That(CInt(answer("accountDetails")("expirationMonth")), [Is].EqualTo(2))
         Assert.That(answer("accountDetails")("nameOnAccount").ToString(), [Is].EqualTo("Jane Doe"))
-        Dim logged = LogOf("ProcessGetClearTextToken", params)
-        Dim response = logged.Split({vbLf}, StringSplitOptions.None).First(Function(l) l.StartsWith("jsonResponse: ")).Substring(14).Trim()
-        StringAssert.Contains(answer("token").ToString(), ProjectTools.Decrypt(response, False))
+        StringAssert.Contains(answer("token").ToString(), LoggedResponse("ProcessGetClearTextToken", params))
     End Sub
 
     <Test>

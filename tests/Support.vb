@@ -35,6 +35,12 @@ Friend Module Support
             LastOrDefault(Function(t) t.Contains("TokenizedParams: " & tokenizedParams))
     End Function
 
+    ' The decrypted response logged for the TokenizedParams sent.
+    Friend Function LoggedResponse(operation As String, tokenizedParams As String) As String
+        Dim lines = LogOf(operation, tokenizedParams).Split({vbLf}, StringSplitOptions.None).Select(Function(l) l.Trim()).ToList()
+        Return ProjectTools.Decrypt(lines(lines.IndexOf("TokenizedParams: " & tokenizedParams) + 1).Substring(14), False)
+    End Function
+
     Friend Function AccountId() As String
         Return Json(Post("GetAuthenticationKey", Tokenize("DEMO[$]5001[$]0", 128)))("hostedPaymentsAccountId").ToString()
     End Function

@@ -133,17 +133,26 @@ Public Class Session
     End Function
 
     ' RPC: only sp_executesql (procedure 10): statement, declarations, then the named parameters.
+    ' A parameter sent with the default-value flag (a .NET value of Nothing) is refused as not
+    ' supplied, as SQL Server refuses it.
     Private Function Rpc(p As Byte()) As Byte()
         Dim r As New TdsReader(p, HeadersLength(p))
         Dim nameLen = r.Word()
         If nameLen = &HFFFF Then r.Word() Else r.Skip(nameLen * 2)
         r.Word()
         Dim values As New List(Of KeyValuePair(Of String, Object))
+        Dim notSupplied As String = Nothing
         While Not r.AtEnd
             Dim pname = r.BVarChar()
-            r.Byte1()
+            If (r.Byte1() And 2) <> 0 AndAlso notSupplied Is Nothing Then notSupplied = pname
             values.Add(New KeyValuePair(Of String, Object)(pname, r.TypedValue()))
         End While
+        If notSupplied IsNot Nothing Then
+            Dim w As New TdsWriter()
+            w.ErrorToken(8178, $"The parameterized query expects the parameter '{notSupplied}', which was not supplied.", 16)
+            w.Raw(Done(&HFE, 2, 0, 0))
+            Return w.ToArray()
+        End If
         Dim parameters As New Dictionary(Of String, Object)
         For i = 2 To values.Count - 1
             parameters(values(i).Key) = values(i).Value

@@ -5,6 +5,7 @@
 -- catalog: elrolia
 INSERT INTO customerGDSInfo VALUES ('DEMO', '127.0.0.1', '14330', 'sa', 'stub', '127.0.0.1', '14330', '127.0.0.1', '14330', 'lcmain');
 INSERT INTO customerGDSInfo VALUES ('FAILOVER', '127.0.0.1', '1', 'sa', 'stub', '127.0.0.1', '14330', '', '', NULL);
+INSERT INTO customerGDSInfo VALUES ('FAILOVER2', '127.0.0.1', '1', 'sa', 'stub', '127.0.0.1', '1', '127.0.0.1', '14330', NULL);
 INSERT INTO customerGDSInfo VALUES ('NODB', '127.0.0.1', '14330', 'sa', 'stub', '127.0.0.1', '14330', '127.0.0.1', '14330', 'missingdb');
 INSERT INTO Customer (CustomerID, CustCode, Name, PublicName) VALUES (1, 'DEMO', 'Demo Livery LLC', 'Demo Livery');
 INSERT INTO Customer (CustomerID, CustCode, Name, PublicName) VALUES (2, 'FAILOVER', 'Failover Cars', '');
@@ -13,6 +14,7 @@ INSERT INTO Customer (CustomerID, CustCode, contactName, First_Name, Last_Name, 
 INSERT INTO Customer (CustomerID, CustCode, contactName, First_Name, Last_Name, Email, Country, Street, City, State, Zip, Phone, Company, OwnerID) VALUES (121, 'DEMO', NULL, 'Marc', 'Roy', 'marc@example.test', 'Canada', '', 'Montreal', 'QC', '0', '5550101', NULL, 2);
 INSERT INTO resdetailline (TripID, CustomerID, CustomerAcct, Account_Group, PickUpDate, StatusKey, PayMethod, TotalDue, AcctName, Card_ExpDt, Card_Street, Card_Zip, Card_Type, Passenger_Name, NumOfPassengers, Rate, Farm_Status, OwnerID, TripStage) VALUES (5001, 120, 'ACME', 'EAST', '2026-12-30 09:30:00', 1, 3, 150.00, 'Jane Doe', '2028-05-01 00:00:00', '12 Main St', '62701', 'Visa', 'Jane Doe', 2, 150.00, 0, 0, 0);
 INSERT INTO resdetailline (TripID, CustomerID, CustomerAcct, PickUpDate, StatusKey, PayMethod, TotalDue, Passenger_Name, OwnerID, TripStage) VALUES (5002, 121, 'ROY', '2027-01-05 14:00:00', 1, 2, 80.00, 'Marc Roy', 2, 0);
+INSERT INTO resdetailline (TripID, CustomerID, CustomerAcct, PickUpDate, StatusKey, PayMethod, TotalDue, Passenger_Name, OwnerID, TripStage) VALUES (5003, 120, 'ACME', '2027-02-01 08:00:00', 1, 3, 60.00, 'Jane Doe', NULL, 2);
 INSERT INTO ResdetailExtension (TripID, GroundPay_Email, GroundPay_CountryCode, addcardfrommail) VALUES (5001, 'jane@example.test', 'US', '1');
 INSERT INTO ResdetailExtension (TripID) VALUES (5002);
 INSERT INTO CustAcctHist (CustomerID, CustomerAcct, PayMethod, UsageCount, AcctName, Card_ExpDt, Card_Street, Card_zip, Card_type, setdefault, companyName, GroundPay_CountryCode) VALUES (120, 'TKSEED0001', 3, 1, 'Jane Doe', '2028-05-01 00:00:00', '12 Main St', '62701', 'Personal', 1, 'Acme Travel', 'US');
@@ -20,6 +22,7 @@ INSERT INTO AccountGroup VALUES ('ACME', 'EAST', '', '');
 INSERT INTO GroundPayRequest VALUES ('INV-1', 5001, 0, 1, 'EAST', 'billing@acme.test', '2026-12-01 10:00:00', NULL);
 INSERT INTO GroundPayRequestArchived VALUES ('INV-0', -4999, 1, '2026-10-01 10:00:00');
 INSERT INTO InvoiceRequest VALUES (5001, 'Acme Travel', 'Jane', 'Doe', '12 Main St', 'Springfield', 'IL', '62701', 'US', 'billing@acme.test', '2027-01-15 00:00:00');
+INSERT INTO InvoiceRequest VALUES (5003, 'Acme Travel', 'Jane', 'Doe', '12 Main St', 'Springfield', 'IL', '62701', 'US', 'billing@acme.test', NULL);
 INSERT INTO GroundPayAccountsReceivable VALUES (5001, 'ACME', 'INV-1', 'uuid-5001', 150.00, '2026-12-01 10:00:00', 'I-77', NULL, NULL);
 INSERT INTO Grouped_InvoicesArchive VALUES (5001, 'ACME', 'EAST', '2026-11-30 00:00:00');
 INSERT INTO LcOption VALUES ('defaultconfigs', 'VeriSignList', '[!][!][!][!][!][!][!][!][!][!][!][!][!][!][!][!][!][!][!]http://127.0.0.1:5081[!]stub-user[!]stub-pass[!]stub-merchant[!]partner[!]partnerpass', 0, 'gateway of owner 0');
