@@ -35,10 +35,10 @@ Friend Module Support
             LastOrDefault(Function(t) t.Contains("TokenizedParams: " & tokenizedParams))
     End Function
 
-    ' The decrypted response logged for the TokenizedParams sent.
+    ' The decrypted responses logged for every call of an operation with the TokenizedParams sent.
     Friend Function LoggedResponse(operation As String, tokenizedParams As String) As String
-        Dim lines = LogOf(operation, tokenizedParams).Split({vbLf}, StringSplitOptions.None).Select(Function(l) l.Trim()).ToList()
-        Return ProjectTools.Decrypt(lines(lines.IndexOf("TokenizedParams: " & tokenizedParams) + 1).Substring(14), False)
+        Dim lines = Directory.GetFiles(Path.Combine(Root, Utils.GetConfigKey("LogPath", "")), operation & "_*.txt", SearchOption.AllDirectories).SelectMany(Function(f) File.ReadAllLines(f)).ToList()
+        Return String.Join(vbLf, Enumerable.Range(0, lines.Count - 1).Where(Function(i) lines(i) = "TokenizedParams: " & tokenizedParams).Select(Function(i) ProjectTools.Decrypt(lines(i + 1).Substring(14), False)))
     End Function
 
     Friend Function AccountId() As String
