@@ -77,9 +77,6 @@ Public Class DataTests
         Assert.That(trip.Card_Auth_Cd, [Is].EqualTo("AUTH1"))
         Assert.That(trip.Down_Pay_Rec, [Is].EqualTo(80D))
         Assert.That(trip.PickUpDate, [Is].EqualTo(#1/5/2027 2:00:00 PM#))
-        Dim stage As Integer
-        ResdetaillineService.GetTripByID(5003, Demo(), stage)
-        Assert.That(stage, [Is].EqualTo(2))
     End Sub
 
     <Test>

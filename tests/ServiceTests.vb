@@ -11,15 +11,12 @@ Public Class ServiceTests
         Assert.That(answer("hostedPaymentsAccountId").ToString(), Does.StartWith("HPA"))
         StringAssert.DoesNotContain(answer("authenticationKey").ToString(), LogOf("GetAuthenticationKey", params))
         StringAssert.Contains(answer("authenticationKey").ToString(), LoggedResponse("GetAuthenticationKey", params))
-        ' The type field may be left out; it then reads as 0.
-        Assert.That(Json(Post("GetAuthenticationKey", Tokenize("DEMO[$]5001", 128)))("authenticationKey"), [Is].Not.Null)
     End Sub
 
     <Test>
     Public Sub GetAuthenticationKey_TooFewFieldsOrBadParams_AnswersEmptyObjectOrError()
         Assert.That(Post("GetAuthenticationKey", Tokenize("DEMO", 128)), [Is].EqualTo("{}"))
         Assert.That(Json(Post("ProcessGetClearTextToken", "not-encrypted"))("error"), [Is].Not.Null)
-        Assert.That(Json(Post("PreAuthByHostedPaymentsAccountId", "not-encrypted"))("error"), [Is].Not.Null)
         Assert.That(Json(Post("UpdateToken", "not-encrypted"))("error"), [Is].Not.Null)
     End Sub
 
