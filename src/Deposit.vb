@@ -34,10 +34,8 @@ Public Class Deposit
     Public Const FType As String = "Type"
     Public Const FRefunded As String = "Refunded"
     Public Const FCustomeracct As String = "Customeracct"
-    'Sprint 66
     Public Const Fuserid As String = "userid"
     Public Const FtransactionType As String = "transactionType"
-    'Sprint 87
     Public Const FrefundedTimeStamp As String = "refundedTimeStamp"
     ''' <summary>
     ''' Defaults give a fresh Deposit zero numbers and empty strings, so an unset string still binds
@@ -60,7 +58,6 @@ Public Class Deposit
     Private m_Type As String = ""
     Private m_Refunded As Integer = 0
     Private m_Customeracct As String = ""
-    'Sprint 66
     Private m_userid As String = ""
     Private m_transactionType As Integer = 0
     ''' <summary>
@@ -69,7 +66,6 @@ Public Class Deposit
     Private m_PayMethodDesc As String = ""
     Private m_DepositName As String = ""
 
-    'Sprint 87
     Private m_refundedTimeStamp As DateTime = Nothing
 
     '----------------------------Deja Fields ---------------------
@@ -199,7 +195,6 @@ Public Class Deposit
             m_Customeracct = value
         End Set
     End Property
-    'Sprint 66
     Public Property userid As String
         Get
             Return m_userid
@@ -232,7 +227,6 @@ Public Class Deposit
             m_DepositName = value
         End Set
     End Property
-    'Sprint 87
     Public Property refundedTimeStamp As DateTime
         Get
             ' Also defaults to DateTime.MinValue and is not part of the insert.
@@ -340,7 +334,6 @@ Public Class DepositService
                     cmd.Parameters.AddWithValue("@AuthCode", deposit.AuthCode)
                     cmd.Parameters.AddWithValue("@Refunded", deposit.Refunded)
                     cmd.Parameters.AddWithValue("@Customeracct", deposit.Customeracct)
-                    'Sprint 66
                     cmd.Parameters.AddWithValue("@UserID", deposit.userid)
                     ' A string property set to Nothing would give its parameter a null value,
                     ' which SqlClient rejects as a parameter not supplied; the exception lands in
