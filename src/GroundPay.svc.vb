@@ -110,28 +110,26 @@ Public Class GroundPay
         Dim resultStr As String = "{}"
         Dim memoryStream As New MemoryStream()
         Dim writer As New StreamWriter(memoryStream)
-        Dim sCustCode As String = ""
         Try
 
 
-            Dim ResStr As String = ProjectTools.DecryptParamsDataByAES256(TokenizedParams, "", True)
+            Dim param As String = ProjectTools.DecryptParamsDataByAES256(TokenizedParams, "", True)
 
-            Dim Vinfo() As String = Split(ResStr & "[$][$][$][$][$][$][$][$]", "[$]")
-            Dim groupId As String = Vinfo(8)
-            Dim pan As String = Vinfo(0)
-            Dim expirationMonth As String = Vinfo(1)
-            Dim expirationYear As String = Vinfo(2)
+            Dim listParams() As String = Split(param & "[$][$][$][$][$][$][$][$]", "[$]")
+            Dim sCustCode As String = listParams(8)
+            Dim sCustomerID As String = listParams(0)
+            Dim sCardHolder As String = listParams(1)
+            Dim sCardNumber As String = listParams(2)
 
-            Dim expirationDate As String = Vinfo(4)
-            Dim cvv As String = Vinfo(3)
-            Dim billingCustomerNumber As String = Vinfo(5)
-            Dim zip As String = Vinfo(6)
-            Dim streetAddress As String = Vinfo(7)
-            Dim ErrMsg As String = ""
-            resultStr = GroundPayAPI.GetClearTextToken(groupId, pan, expirationMonth, expirationYear, expirationDate, cvv, billingCustomerNumber, zip, streetAddress)
+            Dim sExpDate As String = listParams(4)
+            Dim sCVV As String = listParams(3)
+            Dim sStreet As String = listParams(5)
+            Dim sZip As String = listParams(6)
+            Dim sOwnerID As String = listParams(7)
+            resultStr = GroundPayAPI.GetClearTextToken(sCustCode, sCustomerID, sCardHolder, sCardNumber, sExpDate, sCVV, sStreet, sZip, sOwnerID)
 
             log.Info("resultStr: " & ProjectTools.Encrypt(resultStr, False))
-            LogToFile("ProcessGetClearTextToken", groupId, TokenizedParams, ProjectTools.Encrypt(resultStr, False))
+            LogToFile("ProcessGetClearTextToken", sCustCode, TokenizedParams, ProjectTools.Encrypt(resultStr, False))
         Catch Exp As Exception
             log.Error(Exp)
             resultStr = "{""error"": " & JsonConvert.ToString(Exp.Message) & "}"
@@ -151,28 +149,26 @@ Public Class GroundPay
         Dim resultStr As String = "{}"
         Dim memoryStream As New MemoryStream()
         Dim writer As New StreamWriter(memoryStream)
-        Dim sCustCode As String = ""
         Try
 
-            Dim ResStr As String = ProjectTools.DecryptParamsDataByAES256(TokenizedParams, "", True)
-            Dim Vinfo() As String = Split(ResStr & "[$][$][$][$][$][$][$][$][$][$][$][$][$][$][$][$]", "[$]")
-            Dim hostedPaymentsAccountId As String = Vinfo(0)
-            Dim Token As String = Vinfo(1)
-            Dim referenceNumber As String = Vinfo(2)
-            Dim currencyCode As String = Vinfo(3)
-            Dim email As String = Vinfo(4)
-            Dim billingFirstName As String = Vinfo(5)
-            Dim billingLastName As String = Vinfo(6)
-            Dim billingCustomerNumber As String = Vinfo(7)
-            Dim groupId As Integer = Utils.ObjectToInteger(Vinfo(8))
+            Dim param As String = ProjectTools.DecryptParamsDataByAES256(TokenizedParams, "", True)
+            Dim listParams() As String = Split(param & "[$][$][$][$][$][$][$][$][$][$][$][$][$][$][$][$]", "[$]")
+            Dim sCustCode As String = listParams(0)
+            Dim sCustomerID As String = listParams(1)
+            Dim sTripID As String = listParams(2)
+            Dim hostedPaymentsAccountID As String = listParams(3)
+            Dim sStreet As String = listParams(4)
+            Dim sZip As String = listParams(5)
+            Dim sCountryCode As String = listParams(6)
+            Dim sCardHolder As String = listParams(7)
+            Dim ownerID As Integer = Utils.ObjectToInteger(listParams(8))
             Dim amount As Decimal = Utils.ObjectToDec(Utils.GetConfigKey("PreAuthAmount", "1.0"))
-            Dim ErrMsg As String = ""
 
-            Dim Res As GroundpayResponse = GroundPayAPI.PreAuthByHostedPaymentsAccountId(hostedPaymentsAccountId, Token, referenceNumber, currencyCode, amount, email, billingFirstName, billingLastName, billingCustomerNumber, groupId)
+            Dim Res As GroundpayResponse = GroundPayAPI.PreAuthByHostedPaymentsAccountId(sCustCode, sCustomerID, sTripID, hostedPaymentsAccountID, amount, sStreet, sZip, sCountryCode, sCardHolder, ownerID)
             resultStr = JsonConvert.SerializeObject(Res)
 
             log.Info("resultStr: " & ProjectTools.Encrypt(resultStr, False))
-            LogToFile("PreAuthByHostedPaymentsAccountId", hostedPaymentsAccountId, TokenizedParams, ProjectTools.Encrypt(resultStr, False))
+            LogToFile("PreAuthByHostedPaymentsAccountId", sCustCode, TokenizedParams, ProjectTools.Encrypt(resultStr, False))
         Catch Exp As Exception
             log.Error(Exp)
             resultStr = "{""error"": " & JsonConvert.ToString(Exp.Message) & "}"
@@ -195,18 +191,18 @@ Public Class GroundPay
         Dim writer As New StreamWriter(memoryStream)
         Try
 
-            Dim ResStr As String = ProjectTools.DecryptParamsDataByAES256(TokenizedParams, "", True)
-            Dim Vinfo() As String = Split(ResStr & "[$][$][$][$][$][$][$][$][$][$][$][$][$][$][$][$]", "[$]")
-            Dim cardLastF As String = Vinfo(0)
-            Dim DefaultCard As String = Vinfo(1)
-            Dim BillingCustomerNumber As String = Vinfo(2)
-            Dim cardExpMonth As String = Vinfo(3)
-            Dim cardExpYear As String = Vinfo(4)
-            Dim cardAuthorizationCaptureMode As String = Vinfo(5)
-            Dim cardRegistrationFlow As String = Vinfo(6)
-            Dim groupId As String = Vinfo(7)
-            resultStr = GroundPayAPI.UpdateToken(cardLastF, DefaultCard, BillingCustomerNumber, CInt(cardExpMonth), CInt(cardExpYear), cardAuthorizationCaptureMode, cardRegistrationFlow, groupId)
-            LogToFile("UpdateToken", cardLastF, TokenizedParams, ProjectTools.Encrypt(resultStr, False))
+            Dim param As String = ProjectTools.DecryptParamsDataByAES256(TokenizedParams, "", True)
+            Dim listParams() As String = Split(param & "[$][$][$][$][$][$][$][$][$][$][$][$][$][$][$][$]", "[$]")
+            Dim sCustCode As String = listParams(0)
+            Dim sCustomerID As String = listParams(1)
+            Dim tokenID As String = listParams(2)
+            Dim expirationMonth As String = listParams(3)
+            Dim expirationYear As String = listParams(4)
+            Dim sNameOnCard As String = listParams(5)
+            Dim sCardStreet As String = listParams(6)
+            Dim sCardZip As String = listParams(7)
+            resultStr = GroundPayAPI.UpdateToken(sCustCode, sCustomerID, tokenID, CInt(expirationMonth), CInt(expirationYear), sNameOnCard, sCardStreet, sCardZip)
+            LogToFile("UpdateToken", sCustCode, TokenizedParams, ProjectTools.Encrypt(resultStr, False))
         Catch Exp As Exception
             log.Error(Exp)
             resultStr = "{""error"": " & JsonConvert.ToString(Exp.Message) & "}"
