@@ -60,7 +60,7 @@ Public Class GroundPayAPI
     ''' Nothing when any step throws. Unlike the clear-text charge, the owner ID is always looked up
     ''' from the trip.
     ''' </summary>
-    Public Shared Function PreAuth(sCustCode As String, sCustomerID As String, sTripID As String, sToken As String, dAmount As Decimal, sStreet As String, sZip As String, sContryCode As String, sCardHolder As String) As GroundpayResponse 'Result of PreAuth
+    Public Shared Function PreAuth(sCustCode As String, sCustomerID As String, sTripID As String, sToken As String, dAmount As Decimal, sStreet As String, sZip As String, sCountryCode As String, sCardHolder As String) As GroundpayResponse 'Result of PreAuth
         Dim result As GroundpayResponse = Nothing
         Try
             Dim sConnect As String = Functions.GetConnectStringByCustCode(sCustCode)
@@ -68,7 +68,7 @@ Public Class GroundPayAPI
             ' Adds lodgingData, whose duration comes from config key PreAuthDuration (default
             ' "0"), plus autoVoidIfNotCapturedTimeInMinutes = 1 and a country inside
             ' shippingInformation.
-            Dim sPostData As String = JsonConvert.SerializeObject(New With {.token = sToken, .lodgingData = New With {.duration = Utils.GetConfigKey("PreAuthDuration", "0"), .prestigiousPropertyCode = 0}, .allowPartialAuthorization = False, .isStoreAndForward = False, .cardEntryContext = "WebMerchantEnteredPhoneOrder", .avsOptions = New With {.action = Utils.GetActionKey(), .codes = {"00"}}, .cvvOptions = New With {.action = Utils.GetActionKey(), .codes = {"00"}}, .autoVoidIfNotCapturedTimeInMinutes = 1, .totalAmount = dAmount, .customerID = sCustomerID, .requestID = Functions.GenerateOrderID(32, sTripID), .shippingInformation = New With {.address1 = sStreet, .zip = sZip, .businessName = sCardHolder, .country = sContryCode}})
+            Dim sPostData As String = JsonConvert.SerializeObject(New With {.token = sToken, .lodgingData = New With {.duration = Utils.GetConfigKey("PreAuthDuration", "0"), .prestigiousPropertyCode = 0}, .allowPartialAuthorization = False, .isStoreAndForward = False, .cardEntryContext = "WebMerchantEnteredPhoneOrder", .avsOptions = New With {.action = Utils.GetActionKey(), .codes = {"00"}}, .cvvOptions = New With {.action = Utils.GetActionKey(), .codes = {"00"}}, .autoVoidIfNotCapturedTimeInMinutes = 1, .totalAmount = dAmount, .customerID = sCustomerID, .requestID = Functions.GenerateOrderID(32, sTripID), .shippingInformation = New With {.address1 = sStreet, .zip = sZip, .businessName = sCardHolder, .country = sCountryCode}})
             Dim sUrl As String = Functions.GetURLGroundPay("authorize", sConnect, "")
             log.Info("URL: " & sURL)
             log.Info("sPostData: " & ProjectTools.Encrypt(sPostData, False))
@@ -95,7 +95,7 @@ Public Class GroundPayAPI
     ''' back through returnToken. The owner ID comes from the caller (default 0) with no database
     ''' lookup.
     ''' </summary>
-    Public Shared Function PreAuthByHostedPaymentsAccountId(sCustCode As String, sCustomerID As String, sTripID As String, hostedPaymentsAccountID As String, dAmount As Decimal, sStreet As String, sZip As String, sContryCode As String, sCardHolder As String, Optional ownerID As Integer = 0) As GroundpayResponse 'Result of PreAuth
+    Public Shared Function PreAuthByHostedPaymentsAccountId(sCustCode As String, sCustomerID As String, sTripID As String, hostedPaymentsAccountID As String, dAmount As Decimal, sStreet As String, sZip As String, sCountryCode As String, sCardHolder As String, Optional ownerID As Integer = 0) As GroundpayResponse 'Result of PreAuth
         Dim result As GroundpayResponse = Nothing
         Try
             Dim sConnect As String = Functions.GetConnectStringByCustCode(sCustCode)
@@ -103,7 +103,7 @@ Public Class GroundPayAPI
             ' example, customer " -1 " with country "USA" sends customerID 8888 and country "US".
             ' Because IIf returns Object, 8888 serializes as a number while other IDs stay
             ' strings.
-            Dim sPostData As String = JsonConvert.SerializeObject(New With {.hostedPaymentsAccountID = hostedPaymentsAccountID, .lodgingData = New With {.duration = Utils.GetConfigKey("PreAuthDuration", "0"), .prestigiousPropertyCode = 0}, .allowPartialAuthorization = False, .isStoreAndForward = False, .cardEntryContext = "WebMerchantEnteredPhoneOrder", .avsOptions = New With {.action = Utils.GetActionKey(), .codes = {"00"}}, .cvvOptions = New With {.action = Utils.GetActionKey(), .codes = {"00"}}, .autoVoidIfNotCapturedTimeInMinutes = 1, .totalAmount = dAmount, .customerID = IIf(sCustomerID.Trim = "-1", 8888, sCustomerID), .requestID = Functions.GenerateOrderID(32, IIf(sTripID.Trim = "-1", 8888, sTripID)), .shippingInformation = New With {.address1 = sStreet, .zip = sZip, .businessName = sCardHolder, .country = IIf(sContryCode = "USA", "US", sContryCode)}, .returnToken = True})
+            Dim sPostData As String = JsonConvert.SerializeObject(New With {.hostedPaymentsAccountID = hostedPaymentsAccountID, .lodgingData = New With {.duration = Utils.GetConfigKey("PreAuthDuration", "0"), .prestigiousPropertyCode = 0}, .allowPartialAuthorization = False, .isStoreAndForward = False, .cardEntryContext = "WebMerchantEnteredPhoneOrder", .avsOptions = New With {.action = Utils.GetActionKey(), .codes = {"00"}}, .cvvOptions = New With {.action = Utils.GetActionKey(), .codes = {"00"}}, .autoVoidIfNotCapturedTimeInMinutes = 1, .totalAmount = dAmount, .customerID = IIf(sCustomerID.Trim = "-1", 8888, sCustomerID), .requestID = Functions.GenerateOrderID(32, IIf(sTripID.Trim = "-1", 8888, sTripID)), .shippingInformation = New With {.address1 = sStreet, .zip = sZip, .businessName = sCardHolder, .country = IIf(sCountryCode = "USA", "US", sCountryCode)}, .returnToken = True})
             Dim sUrl As String = Functions.GetURLGroundPay("authorize", sConnect, "")
             log.Info("URL: " & sURL)
             log.Info("sPostData: " & ProjectTools.Encrypt(sPostData, False))
@@ -128,13 +128,13 @@ Public Class GroundPayAPI
     ''' customer record. Returns the response re-serialized through JObject, or an empty string on
     ''' failure.
     ''' </summary>
-    Public Shared Function GetClearTextToken(fCustCode As String, sCustomerId As String, fsCardHolder As String, fsCardNUmber As String, fsExpDate As Date, fsCVV As String, fsStreet As String, fsZip As String, ownerID As String) As String
+    Public Shared Function GetClearTextToken(fCustCode As String, sCustomerId As String, fsCardHolder As String, fsCardNumber As String, fsExpDate As Date, fsCVV As String, fsStreet As String, fsZip As String, ownerID As String) As String
         Dim result As String = ""
         Dim jsonResp As String
 
         Try
-            Dim fsName1 As String = ""
-            Dim fsName2 As String = ""
+            Dim fsEmail As String = ""
+            Dim fsPhoneCountryCode As String = ""
             Dim fsCtry As String = ""
 
             Dim sConnect As String = Functions.GetConnectStringByCustCode(fCustCode)
@@ -152,9 +152,9 @@ Public Class GroundPayAPI
                 cust.Zip = "12345"
                 cust.Email = "devtest@mail.example"
                 cust.Phone = "5555550100"
-                fsName1 = "devtest@mail.example"
+                fsEmail = "devtest@mail.example"
                 fsCtry = "US"
-                fsName2 = "1"
+                fsPhoneCountryCode = "1"
                 'END override info for TEST
             Else
                 ' A customer record is needed: when none is found, reading its fields while
@@ -162,7 +162,7 @@ Public Class GroundPayAPI
                 cust = CustomerService.GetCustomerByID(sCustomerId, sConnect)
                 Dim sCountry As String = ""
                 If cust IsNot Nothing Then
-                    fsName1 = Split(Utils.ObjectToString(cust.Email) & vbCrLf, vbCrLf)(0)
+                    fsEmail = Split(Utils.ObjectToString(cust.Email) & vbCrLf, vbCrLf)(0)
                     sCountry = Utils.ObjectToString(cust.Country)
                     ' A blank or "US" country is turned into "United States" so the lookups below
                     ' can match by country name.
@@ -173,9 +173,9 @@ Public Class GroundPayAPI
                 ' Both lookups embed the country name as a literal after Utils.EscQuote; a country
                 ' with no row yields an empty string through ObjectToString.
                 fsCtry = Utils.ObjectToString(Functions.ExecuteScalarQuery($"select GroundPayCountry from Country where Name = '{Utils.EscQuote(sCountry)}' ", sConnect))
-                fsName2 = Utils.ObjectToString(Functions.ExecuteScalarQuery($"select CallingCodes from CountryCallingCodes where CountryName = '{Utils.EscQuote(sCountry)}' ", sConnect))
+                fsPhoneCountryCode = Utils.ObjectToString(Functions.ExecuteScalarQuery($"select CallingCodes from CountryCallingCodes where CountryName = '{Utils.EscQuote(sCountry)}' ", sConnect))
                 ' Strips the plus sign from the calling code, for example "+44" becomes "44".
-                fsName2 = fsName2.ToString().Replace("+", "")
+                fsPhoneCountryCode = fsPhoneCountryCode.ToString().Replace("+", "")
             End If
 
             ' Street and zip prefer the customer record and fall back to the passed values. The
@@ -183,7 +183,7 @@ Public Class GroundPayAPI
             ' non-empty and not "0". Expiry month and year are both taken from fsExpDate.
             Dim pojoData = New With {
                 .clearTextCardData = New With {
-                    .cardNumber = fsCardNUmber,
+                    .cardNumber = fsCardNumber,
                     .cvv = fsCVV,
                     .expirationMonth = Utils.ObjectToDate(fsExpDate).Month,
                     .expirationYear = Utils.ObjectToDate(fsExpDate).Year,
@@ -201,8 +201,8 @@ Public Class GroundPayAPI
                         .zip = IIf(cust.Zip > "" And cust.Zip <> "0", cust.Zip, fsZip),
                         .country = fsCtry,
                         .phone = cust.Phone,
-                        .phoneCountryCode = fsName2,
-                        .email = fsName1
+                        .phoneCountryCode = fsPhoneCountryCode,
+                        .email = fsEmail
                     }
                 },
                 .cardEntryContext = "WebMerchantEnteredPhoneOrder",
@@ -220,13 +220,12 @@ Public Class GroundPayAPI
 
             Dim sPostData As String = Newtonsoft.Json.JsonConvert.SerializeObject(pojoData)
 
-            Dim postData As String = sPostData
-            Dim str As String = Functions.GetURLGroundPay("ClearTextToken", sConnect, "")
-            log.Info("URL: " & str)
-            log.Info("sPostData: " & ProjectTools.Encrypt(postData, False))
+            Dim sURL As String = Functions.GetURLGroundPay("ClearTextToken", sConnect, "")
+            log.Info("URL: " & sURL)
+            log.Info("sPostData: " & ProjectTools.Encrypt(sPostData, False))
 
             ' The owner ID here is the caller's string, passed through unchanged.
-            Dim response As WebResponse = Functions.SendRequestHTTPPost(str, postData, sConnect, ownerID)
+            Dim response As WebResponse = Functions.SendRequestHTTPPost(sURL, sPostData, sConnect, ownerID)
             Using dataStream As Stream = response.GetResponseStream()
                 ' open the stream using a StreamReader for easy access
                 Using reader As New StreamReader(dataStream)
@@ -248,7 +247,7 @@ Public Class GroundPayAPI
 
     ''' <summary>
     ''' Decrypts TokenizedParams into "[$]"-separated fields: customer code, trip ID, hosted
-    ''' payments account ID and owner ID. It then requests a token for that account and returns the
+    ''' payments account ID and customer ID. It then requests a token for that account and returns the
     ''' re-serialized JSON response, or an empty string on failure. When sConnection is empty, the
     ''' resolved connection string is written back through ByRef.
     ''' </summary>
@@ -258,28 +257,28 @@ Public Class GroundPayAPI
             Dim sPostData As String
             Dim param As String = ProjectTools.DecryptParamsDataByAES(TokenizedParams, "", True)
             ' Four extra separators keep indexes 0 to 3 in range for short input. For example,
-            ' "ABC[$]55" splits into "ABC", "55" and then empty strings, so the account and owner
+            ' "ABC[$]55" splits into "ABC", "55" and then empty strings, so the account and customer
             ' ID fields become "".
             Dim listParams As String() = Split(param & "[$][$][$][$]", "[$]")
             If listParams.Length > 1 Then
-                Dim sCustCodeOld As String = listParams(0)
-                Dim sTripOld As String = listParams(1)
+                Dim sCustCode As String = listParams(0)
+                Dim sTripID As String = listParams(1)
                 Dim hostedPaymentsAccountId As String = listParams(2)
-                Dim ownerID As String = listParams(3)
+                Dim sCustomerID As String = listParams(3)
                 If sConnection = "" Then
-                    sConnection = Functions.GetConnectStringByCustCode(sCustCodeOld)
+                    sConnection = Functions.GetConnectStringByCustCode(sCustCode)
                 End If
                 ' The owner ID sent is "0" unless type 0 with a trip other than "0" looks it up.
                 Dim sOwnerID As String = 0
-                If type = 0 And sTripOld <> "0" Then
-                    sOwnerID = Functions.GetOwnerIDByTripID(sConnection, sTripOld)
+                If type = 0 And sTripID <> "0" Then
+                    sOwnerID = Functions.GetOwnerIDByTripID(sConnection, sTripID)
                 End If
                 ' The body holds only the account ID unless the fourth field is non-empty, in
                 ' which case it also carries customerID. For example, fields "ABC[$]55[$]H1[$]77"
                 ' send hostedPaymentsAccountId "H1" and customerID "77".
                 sPostData = (New JObject(New JProperty("hostedPaymentsAccountId", hostedPaymentsAccountId))).ToString()
-                If ownerID > "" Then
-                    sPostData = (New JObject(New JProperty("hostedPaymentsAccountId", hostedPaymentsAccountId), New JProperty("customerID", ownerID))).ToString()
+                If sCustomerID > "" Then
+                    sPostData = (New JObject(New JProperty("hostedPaymentsAccountId", hostedPaymentsAccountId), New JProperty("customerID", sCustomerID))).ToString()
                 End If
                 Dim sURL As String = Functions.GetURLGroundPay("Token", sConnection, "")
                 log.Info("URL: " & sURL)
@@ -318,17 +317,17 @@ Public Class GroundPayAPI
             ' Input with only two fields has no type, which then reads as 0.
             Dim listParams As String() = Split(param, "[$]")
             If listParams.Length > 1 Then
-                Dim sCustCodeOld As String = listParams(0)
-                Dim sTripOld As String = listParams(1)
+                Dim sCustCode As String = listParams(0)
+                Dim sTripID As String = listParams(1)
                 Dim type As Integer = Utils.ObjectToInteger(If(listParams.Length > 2, listParams(2), ""))
                 If sConnection = "" Then
-                    sConnection = Functions.GetConnectStringByCustCode(sCustCodeOld)
+                    sConnection = Functions.GetConnectStringByCustCode(sCustCode)
                 End If
                 Dim sOwnerID As String = 0
                 ' The owner ID is looked up only for type 0 with a trip other than "0"; otherwise
                 ' "0" is sent.
-                If type = 0 And sTripOld <> "0" Then
-                    sOwnerID = Functions.GetOwnerIDByTripID(sConnection, sTripOld)
+                If type = 0 And sTripID <> "0" Then
+                    sOwnerID = Functions.GetOwnerIDByTripID(sConnection, sTripID)
                 End If
                 ' The body is a fixed literal with nothing sensitive, so only the URL is logged.
                 Dim sPostData As String = "{""performCaptcha"": true}"
@@ -387,10 +386,10 @@ Public Class GroundPayAPI
     ''' response text. WebClient.UploadString throws on a non-success HTTP status, which is caught
     ''' here, so the caller gets an empty string.
     ''' </summary>
-    Public Shared Function CallGroundPayByURL(sURL As String, sTokenizedPram As String) As String
+    Public Shared Function CallGroundPayByURL(sURL As String, sTokenizedParams As String) As String
         Dim result As String = ""
         Try
-            Dim sPostData As String = JsonConvert.SerializeObject(New With {.TokenizedParams = sTokenizedPram})
+            Dim sPostData As String = JsonConvert.SerializeObject(New With {.TokenizedParams = sTokenizedParams})
             Using client = New WebClient()
                 client.Headers.Add("Content-Type", "application/json")
                 client.Headers.Add("Accept", "application/json")
@@ -490,13 +489,13 @@ Public Class GroundPayAPI
     ''' GetGroundPayAccountsReceivablebyTripID. The row count is discarded and errors are only
     ''' logged.
     ''' </summary>
-    Public Shared Sub UpdateGroundPayStatus(sTripiD As Integer, sGroupInvoiceNum As String, sGroundpayUUID As String, sConnectString As String)
+    Public Shared Sub UpdateGroundPayStatus(iTripID As Integer, sGroupInvoiceNum As String, sGroundpayUUID As String, sConnectString As String)
         Try
             Dim sSQL As String = "update GroundPayAccountsReceivable set GroundPayStatus = 1,TimestampGetStatus = getdate() where FirstTripID = @FirstTripID and GroupInvoiceNum = @GroupInvoiceNum and GroundPayUUID = @GroundPayUUID"
             Using connection As New SqlConnection(sConnectString)
                 connection.Open()
                 Using command As New SqlCommand(sSql, connection)
-                    command.Parameters.AddWithValue("@FirstTripID", sTripiD)
+                    command.Parameters.AddWithValue("@FirstTripID", iTripID)
                     ' Nothing is replaced by an empty string so each parameter carries a value; an
                     ' empty string then matches only rows whose column is an empty string.
                     command.Parameters.AddWithValue("@GroupInvoiceNum", If(sGroupInvoiceNum, ""))
