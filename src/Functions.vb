@@ -150,7 +150,7 @@ Public Class Functions
             Using conn As New SqlClient.SqlConnection(strConnect & "Connection Timeout=10;")
                 Dim cmd As New SqlClient.SqlCommand(sSQL, conn)
                 conn.Open()
-                Using dr0 As SqlClient.SqlDataReader = cmd.ExecuteReader()
+                Using dr As SqlClient.SqlDataReader = cmd.ExecuteReader()
                     ' Returning inside the Using blocks still disposes the reader and the
                     ' connection, so a successful probe leaves no open connection.
                     Return True
@@ -181,13 +181,13 @@ Public Class Functions
             If sGroundPayUserName > "" Then sUsername = sGroundPayUserName
             If sGroundPayPassword > "" Then sPassword = sGroundPayPassword
 
-            Dim tmp As String = getVeriSignListInfo(sConnection, sOwner)
+            Dim sVeriSignList As String = getVeriSignListInfo(sConnection, sOwner)
 
-            If Not String.IsNullOrEmpty(tmp) Then
+            If Not String.IsNullOrEmpty(sVeriSignList) Then
                 ' The VeriSignList value is one string of fields separated by the literal "[!]".
                 ' Fields 19 to 22 (zero-based) are host, username, password and merchant in that
                 ' order.
-                Dim arrData() As String = tmp.Split(New String() {"[!]"}, StringSplitOptions.None)
+                Dim arrData() As String = sVeriSignList.Split(New String() {"[!]"}, StringSplitOptions.None)
                 ' Records with fewer fields are ignored completely, leaving host and merchant
                 ' unset.
                 If arrData.Length >= 24 Then
@@ -222,10 +222,10 @@ Public Class Functions
             Using connection As New SqlConnection(sConnection)
                 connection.Open()
                 Dim strSQL As String = "SELECT Name, NameOption, NameValue, OwnerID, description FROM LcOption WHERE Name = 'defaultconfigs' and NameOption = 'VeriSignList" & IIf(Val(sOwner) <> 0, sOwner, "") & "'"
-                Using table0Cmd As New SqlCommand(strSQL, connection)
-                    Using dr0 As SqlDataReader = table0Cmd.ExecuteReader()
-                        While dr0.Read()
-                            verisignListInfo = dr0("NameValue").ToString()
+                Using cmd As New SqlCommand(strSQL, connection)
+                    Using dr As SqlDataReader = cmd.ExecuteReader()
+                        While dr.Read()
+                            verisignListInfo = dr("NameValue").ToString()
                         End While
                     End Using
                 End Using
@@ -415,7 +415,7 @@ Public Class Functions
     ''' </summary>
     Public Shared Function InsertCustEventLog(cusLog As CustEventLog, sConnectString As String) As Integer
 
-        Dim rie As Integer = 0
+        Dim iResult As Integer = 0
 
         Try
             Using connection As New SqlConnection(sConnectString)
@@ -435,7 +435,7 @@ Public Class Functions
                     command.Parameters.AddWithValue("@ToData", cusLog.ToData)
 
                     ' Execute the SQL statement
-                    rie = command.ExecuteNonQuery()
+                    iResult = command.ExecuteNonQuery()
 
                 End Using
             End Using
@@ -444,7 +444,7 @@ Public Class Functions
             log.Error(ex.ToString)
         End Try
 
-        Return rie
+        Return iResult
     End Function
 
     ''' <summary>
@@ -472,28 +472,28 @@ Public Class Functions
 
     ''' <summary>
     ''' Builds an order ID from the trip ID, the letter "Z" and a 12-digit yyMMddHHmmss timestamp,
-    ''' then pads it with random characters up to tmpLength. For example, trip "123" gives 16
-    ''' characters before padding, so tmpLength 20 adds 4 random characters. If the base is already
-    ''' tmpLength or longer, the loop does not run and nothing is cut.
+    ''' then pads it with random characters up to iLength. For example, trip "123" gives 16
+    ''' characters before padding, so iLength 20 adds 4 random characters. If the base is already
+    ''' iLength or longer, the loop does not run and nothing is cut.
     ''' </summary>
-    Public Shared Function GenerateOrderID(tmpLength As Integer, sTripID As String) As String
+    Public Shared Function GenerateOrderID(iLength As Integer, sTripID As String) As String
         GenerateOrderID = ""
         Try
             ' Reseeds the VB random generator from the system timer so successive calls do not
             ' repeat the same padding sequence.
             Randomize()
-            Dim a As Integer
-            Dim tmp As String = ""
-            Dim sTempOrderID As String = ""
-            sTempOrderID = String.Format("{0:yyMMddHHmmss}", Now())
-            tmp = sTripID + "Z" + sTempOrderID
+            Dim i As Integer
+            Dim sOrderID As String = ""
+            Dim sTimestamp As String = ""
+            sTimestamp = String.Format("{0:yyMMddHHmmss}", Now())
+            sOrderID = sTripID + "Z" + sTimestamp
 
-            For a = 1 To tmpLength - Len(tmp)
+            For i = 1 To iLength - Len(sOrderID)
                 ' Rnd returns a value in [0, 1), so the index falls in 1 to 36 and every character
                 ' comes from the 36-symbol digit-and-uppercase set.
-                tmp = tmp + Mid("0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ", Int(Rnd(1) * Len("0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ")) + 1, 1)
+                sOrderID = sOrderID + Mid("0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ", Int(Rnd(1) * Len("0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ")) + 1, 1)
             Next
-            GenerateOrderID = tmp
+            GenerateOrderID = sOrderID
             log.Info("GenerateOrderID: " + GenerateOrderID)
         Catch ex As Exception
             log.Error(ex.ToString)
@@ -605,7 +605,7 @@ Public Class Functions
     ''' </summary>
     Public Shared Function InsertEventLogMaintenance(cusLog As CustEventLog, sConnectString As String) As Integer
 
-        Dim rie As Integer = 0
+        Dim iResult As Integer = 0
 
         Try
             Using connection As New SqlConnection(sConnectString)
@@ -625,7 +625,7 @@ Public Class Functions
                     command.Parameters.AddWithValue("@Title", cusLog.Title)
 
                     ' Execute the SQL statement
-                    rie = command.ExecuteNonQuery()
+                    iResult = command.ExecuteNonQuery()
 
                 End Using
             End Using
@@ -634,7 +634,7 @@ Public Class Functions
             log.Error(ex.ToString)
         End Try
 
-        Return rie
+        Return iResult
     End Function
     ''' <summary>
     ''' Returns how many hours a payment link stays valid: the lcOption value if present, otherwise
@@ -645,7 +645,7 @@ Public Class Functions
         Dim iHour As Integer = 24
         ' When the devtest config key equals 1, the method returns 1000 hours at once and skips
         ' the database read entirely.
-        If Utils.GetConfigKey("devtest", CStr(0)) = 1 Then
+        If Utils.GetConfigKey("devtest", "0") = 1 Then
             Return 1000
         End If
         Try
@@ -691,10 +691,10 @@ Public Class Functions
                     If (dr.HasRows) Then
 
                         While dr.Read()
-                            Dim str0 As String = dr("Name").ToString
-                            Dim str1 As String = dr("GroundPayCountry").ToString
-                            If Not String.IsNullOrEmpty(str0) AndAlso Not String.IsNullOrEmpty(str1) Then
-                                Dim item = New System.Web.UI.WebControls.ListItem(str0, str1)
+                            Dim sName As String = dr("Name").ToString
+                            Dim sCode As String = dr("GroundPayCountry").ToString
+                            If Not String.IsNullOrEmpty(sName) AndAlso Not String.IsNullOrEmpty(sCode) Then
+                                Dim item = New System.Web.UI.WebControls.ListItem(sName, sCode)
                                 ddlCountry.Items.Add(item)
                             End If
 
@@ -800,17 +800,17 @@ Public Class Functions
     ''' otherwise the returned string replaces it.
     ''' </summary>
     Public Shared Function GetDefaultCountry(sConnection As String) As String
-        Dim str0 As String = "USA"
+        Dim sCountry As String = "USA"
         Try
 
             Dim strSQL As String = "select NameValue from lcOption where NameOption = 'sDefaultcountry'"
-            str0 = Utils.ObjectToString(Functions.ExecuteScalarQuery(strSQL, sConnection))
+            sCountry = Utils.ObjectToString(Functions.ExecuteScalarQuery(strSQL, sConnection))
 
         Catch ex As Exception
             log.Error(ex)
         End Try
 
-        Return str0
+        Return sCountry
     End Function
 
     ''' <summary>
@@ -818,18 +818,18 @@ Public Class Functions
     ''' and a failed query therefore end up as "1".
     ''' </summary>
     Public Shared Function GetHideCaptcha(sConnection As String) As String
-        Dim str0 As String = "1"
+        Dim sHideCaptcha As String = "1"
         Try
 
             Dim strSQL As String = "select top 1 NameValue from lcOption where NameOption = 'HideGroundPayCaptCha' and Name = 'DefaultSystem!!!GroundPayInfo'"
-            str0 = Utils.ObjectToString(Functions.ExecuteScalarQuery(strSQL, sConnection))
-            If str0 = "" Then str0 = "1"
+            sHideCaptcha = Utils.ObjectToString(Functions.ExecuteScalarQuery(strSQL, sConnection))
+            If sHideCaptcha = "" Then sHideCaptcha = "1"
 
         Catch ex As Exception
             log.Error(ex)
         End Try
 
-        Return str0
+        Return sHideCaptcha
     End Function
 
     ''' <summary>
@@ -984,8 +984,7 @@ Public Class Functions
     ''' because Replace is called on it.
     ''' </summary>
     Public Shared Function RemoveCardSpaces(cardNumber As String) As String
-        Dim cardNumber0 As String = cardNumber.Replace(" ", "")
-        Return cardNumber0
+        Return cardNumber.Replace(" ", "")
     End Function
 
     ''' <summary>
@@ -1239,7 +1238,6 @@ Public Class Functions
             Dim dctCompanyPolicy As New SortedDictionary(Of Integer, String)
 
             Dim policiesText As New Text.StringBuilder()
-            Dim allline As New List(Of String)
             Using connection As New SqlConnection(sConnection)
                 Using cmd As New SqlCommand(sSql, connection)
 
@@ -1247,21 +1245,21 @@ Public Class Functions
                     Using dr As SqlDataReader = cmd.ExecuteReader()
                         If dr.HasRows Then
                             Dim key As Integer
-                            Dim ky As String
+                            Dim sName As String
                             Dim val As String
                             Do While dr.Read()
-                                ky = dr.Item("Name").ToString
+                                sName = dr.Item("Name").ToString
                                 ' The text after the last "Policy" is converted to Integer. A
                                 ' non-numeric suffix throws, is logged, and the method returns ""
                                 ' because PolicyInfo is set only after the loop finishes.
-                                key = ky.Substring(ky.LastIndexOf("Policy") + 6)
+                                key = sName.Substring(sName.LastIndexOf("Policy") + 6)
                                 ' Item assignment overwrites on a repeated number, so with
                                 ' duplicates the last row read is the one kept.
                                 dctCompanyPolicy.Item(key) = dr("NameOption").ToString
                             Loop
 
-                            For Each str As KeyValuePair(Of Integer, String) In dctCompanyPolicy
-                                val = str.Value.Trim()
+                            For Each policy As KeyValuePair(Of Integer, String) In dctCompanyPolicy
+                                val = policy.Value.Trim()
                                 If (policiesText.Length > 0) Then
                                     policiesText.Append(" ")
                                 End If
