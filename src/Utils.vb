@@ -120,13 +120,13 @@ Public Class Utils
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function HideCardNumber(ByVal cardNumber As String, Optional iPaymethod As Integer = -1) As String
-        Dim minvalue As String = ""
+        Dim maskvalue As String = ""
         Try
-          minvalue = HideCardNumberForLiveryCoachCer(cardNumber, iPaymethod)
+            maskvalue = HideCardNumberForLiveryCoachCer(cardNumber, iPaymethod)
         Catch ex As Exception
             log.Error(ex)
         End Try
-        Return minvalue
+        Return maskvalue
     End Function
 
     ''' <summary>
@@ -351,11 +351,11 @@ Public Class Utils
     Public Shared Function GetCardInfoFromWebDefaultBooking(ByVal scustomerID As String, sConnection As String) As CustAcctHist
         Dim oHist As New CustAcctHist
         Try
-            Dim sBookignInfo As String = ""
-            sBookignInfo = GetStringCardInfoFromWebDefaultBooking(scustomerID, sConnection)
-            Dim arr As String() = sBookignInfo.Split(New String() {"[!]"}, StringSplitOptions.None)
+            Dim sBookingInfo As String = ""
+            sBookingInfo = GetStringCardInfoFromWebDefaultBooking(scustomerID, sConnection)
+            Dim arr As String() = sBookingInfo.Split(New String() {"[!]"}, StringSplitOptions.None)
             Dim sPaymethodName As String = "", sCustomerAcct As String = ""
-            Dim sCarType As String = "", sAcctName As String = "", sCardExpiry As String = ""
+            Dim sCardType As String = "", sAcctName As String = "", sCardExpiry As String = ""
             Dim sHouseNumber As String = "", sZip As String = "", iLength As Integer
             Dim sCountryCode As String = ""
 
@@ -363,7 +363,7 @@ Public Class Utils
                 If arr.Length > 2 Then sPaymethodName = arr(2)
                 If arr.Length > 3 Then sAcctName = arr(3)
                 If arr.Length > 4 Then sCustomerAcct = arr(4)
-                If arr.Length > 13 Then sCarType = arr(13)
+                If arr.Length > 13 Then sCardType = arr(13)
                 If arr.Length > 7 Then sCardExpiry = arr(7)
                 If arr.Length > 8 Then sHouseNumber = arr(8)
                 If arr.Length > 9 Then sZip = arr(9)
@@ -383,7 +383,7 @@ Public Class Utils
                 oHist.AcctName = sAcctName
                 oHist.PayMethod = sPaymethodName
                 oHist.CustomerAcct = sCustomerAcct
-                oHist.Card_type = sCarType
+                oHist.Card_type = sCardType
                 oHist.Card_ExpDt = sCardExpiry
                 oHist.Card_Street = sHouseNumber
                 oHist.Card_zip = sZip
@@ -397,25 +397,21 @@ Public Class Utils
     Public Shared Function HashData(ByVal sCode As String, ByVal sValue As String) As String
         'apply hashing againts data
         Dim sTempData As String = ""
-        Dim sResult As String = ""
         For i As Integer = 1 To Len(sValue)
             sTempData = sTempData & Chr(Asc(Mid(sValue, i, 1)) + 96 - Asc(UCase(Mid(sCode, 1, 1))))
         Next
-        sResult = Replace(sTempData, "'", "[[!]]")
-        Return sResult
+        Return Replace(sTempData, "'", "[[!]]")
 
     End Function
 
     Public Shared Function UnHashData(ByVal sCode As String, ByVal sValue As String) As String
         'unhash data card information
         Dim sTempData As String = ""
-        Dim sResult As String = ""
         sValue = Replace(sValue, "[[!]]", "'")
         For i As Integer = 1 To Len(sValue)
             sTempData = sTempData & Chr(Asc(Mid(sValue, i, 1)) - 96 + Asc(UCase(Mid(sCode, 1, 1))))
         Next
-        sResult = sTempData
-        Return sResult
+        Return sTempData
 
     End Function
     Friend Shared Function getCardTypeByPayMethod(sConnection As String, sPaymethod As String) As String
