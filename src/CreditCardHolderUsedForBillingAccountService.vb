@@ -169,7 +169,6 @@ Public Class CreditCardHolderUsedForBillingAccountService
             If iResult > 0 Then
 
                 Dim eventLog As CustEventLog
-                Dim fromvalue As String = ""
 
                 ' The stored CustomerAcct goes through FormatCreditCardNumber a second time and
                 ' gets the "XXXXX" prefix. Fields are joined as key=value pairs separated by ";;;
@@ -258,7 +257,7 @@ Public Class CreditCardHolderUsedForBillingAccountService
     ''' Changes the editable fields of a saved card found by entity and token, then logs the before
     ''' and after values. The card number itself is never changed.
     ''' </summary>
-    Public Shared Sub UpdateCreditCardHolderUsedForBillingAccount(ByVal sEnityID As String, ByVal sConnectString As String, _
+    Public Shared Sub UpdateCreditCardHolderUsedForBillingAccount(ByVal sEntityID As String, ByVal sConnectString As String, _
                                                                   ByVal sAcctName As String, ByVal card_ExpDt As Date, _
                                                                   ByVal sCardStreet As String, ByVal sCardZip As String, _
                                                                   ByVal sTokenID As String, ByVal sGroundPay_CountryCode As String, _
@@ -266,10 +265,10 @@ Public Class CreditCardHolderUsedForBillingAccountService
         Dim custacchist As CustAcctHist = Nothing
         Try
             'get old data for eventlog
-            Dim custacchistOld As CustAcctHist = GetCreditCardHolderUsedForBillingAccount(sEnityID, sTokenID, sConnectString)
+            Dim custacchistOld As CustAcctHist = GetCreditCardHolderUsedForBillingAccount(sEntityID, sTokenID, sConnectString)
 
             custacchist = New CustAcctHist()
-            custacchist.EntityID = sEnityID
+            custacchist.EntityID = sEntityID
             custacchist.AcctName = sAcctName
             custacchist.Card_ExpDt = card_ExpDt
             custacchist.Card_Street = sCardStreet
@@ -279,8 +278,6 @@ Public Class CreditCardHolderUsedForBillingAccountService
             ' @Token and writes it to no column.
             custacchist.EncryptedccData = sTokenID
             custacchist.GroundPay_CountryCode = sGroundPay_CountryCode
-            ' Both assignments set Card_type from the same argument, so the value is the same.
-            custacchist.Card_type = sCardType
 
             Dim iResult As Integer = UpdateCreditCardHolderUsedForBillingAccountData(custacchist, sConnectString)
             If iResult > 0 Then
@@ -347,7 +344,7 @@ Public Class CreditCardHolderUsedForBillingAccountService
                     command.Parameters.AddWithValue("@Card_Street", custacchist.Card_Street)
                     command.Parameters.AddWithValue("@Card_zip", custacchist.Card_zip)
                     command.Parameters.AddWithValue("@Card_type", custacchist.Card_type)
-                    command.Parameters.AddWithValue("GroundPay_CountryCode", custacchist.GroundPay_CountryCode)
+                    command.Parameters.AddWithValue("@GroundPay_CountryCode", custacchist.GroundPay_CountryCode)
                     command.Parameters.AddWithValue("@Entity_ID", custacchist.EntityID)
                     command.Parameters.AddWithValue("@Token", custacchist.EncryptedccData)
 

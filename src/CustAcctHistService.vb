@@ -81,9 +81,9 @@ Public Class CustAcctHistService
             ' flag.
             If (CBool(sCustacchist.Card_Default)) Then
                 Dim sGrCustAccthistKey As String = ""
-                ' IsExitDefaultCard returns False for an empty ID or "0", so no clearing happens
+                ' IsExistDefaultCard returns False for an empty ID or "0", so no clearing happens
                 ' for those IDs. The key it returns through its ByRef argument is not used here.
-                If IsExitDefaultCard(sConnectString, sCustacchist.CustomerID.ToString(), sGrCustAccthistKey) Then
+                If IsExistDefaultCard(sConnectString, sCustacchist.CustomerID.ToString(), sGrCustAccthistKey) Then
                     removeDefaultCard(sConnectString, sCustacchist.CustomerID.ToString())
                 End If
             End If
@@ -95,14 +95,14 @@ Public Class CustAcctHistService
                 ' through FormatCreditCardNumber a second time and given a literal "XXXXX" prefix.
                 ' The fields are separated by ";;; " to match the other audit strings in this
                 ' class.
-                Dim sOldData As String = "AccountNumber=XXXXX" + Functions.FormatCreditCardNumber(sCustacchist.CustomerAcct, sCustacchist.PayMethod, 0)
-                sOldData += ";;; AccountName=" + sCustacchist.AcctName
-                sOldData += ";;; SaveAs=" + sCustacchist.Card_type
-                sOldData += ";;; ExpDate=" + Format(sCustacchist.Card_ExpDt, "MM/yyyy")
-                sOldData += ";;; Street=" + sCustacchist.Card_Street
-                sOldData += ";;; Zip/Postal CD=" + sCustacchist.Card_zip
-                sOldData += ";;; GroundPay_Email=" + sCustacchist.GroundPay_Email
-                sOldData += ";;; Set Default=" + sCustacchist.Card_Default
+                Dim sNewData As String = "AccountNumber=XXXXX" + Functions.FormatCreditCardNumber(sCustacchist.CustomerAcct, sCustacchist.PayMethod, 0)
+                sNewData += ";;; AccountName=" + sCustacchist.AcctName
+                sNewData += ";;; SaveAs=" + sCustacchist.Card_type
+                sNewData += ";;; ExpDate=" + Format(sCustacchist.Card_ExpDt, "MM/yyyy")
+                sNewData += ";;; Street=" + sCustacchist.Card_Street
+                sNewData += ";;; Zip/Postal CD=" + sCustacchist.Card_zip
+                sNewData += ";;; GroundPay_Email=" + sCustacchist.GroundPay_Email
+                sNewData += ";;; Set Default=" + sCustacchist.Card_Default
 
                 Dim sCustEventLog As New CustEventLog
                 sCustEventLog.OperatorID = "GroundPay"
@@ -112,7 +112,7 @@ Public Class CustAcctHistService
                 sCustEventLog.CustomerID = sCustacchist.CustomerID
                 sCustEventLog.Category = "GroundPay Charge Info"
                 sCustEventLog.FromData = "Client Submitted Card"
-                sCustEventLog.ToData = sOldData
+                sCustEventLog.ToData = sNewData
 
                 ' Customer ID "-1" has no customer to attach the event to. Such events go to the
                 ' maintenance event log instead, which also needs a Title.
@@ -142,11 +142,11 @@ Public Class CustAcctHistService
             Using SQLConn As New SqlConnection(sConnectString)
                 SQLConn.Open()
 
-                Dim AutoApplyGroundStatusToResDetailLineSQL = "IF NOT EXISTS (SELECT * FROM sys.columns WHERE Name = N'GroundPaySubmittedTimestamp' AND Object_ID = Object_ID(N'CustAcctHist')) "
-                AutoApplyGroundStatusToResDetailLineSQL = String.Concat(AutoApplyGroundStatusToResDetailLineSQL,
+                Dim AutoApplyGroundPayDateSubmittedTimestampSQL = "IF NOT EXISTS (SELECT * FROM sys.columns WHERE Name = N'GroundPaySubmittedTimestamp' AND Object_ID = Object_ID(N'CustAcctHist')) "
+                AutoApplyGroundPayDateSubmittedTimestampSQL = String.Concat(AutoApplyGroundPayDateSubmittedTimestampSQL,
                                                                   " BEGIN ALTER TABLE CustAcctHist ADD GroundPaySubmittedTimestamp DATETIME null END")
 
-                Using cmd As SqlCommand = New SqlCommand(AutoApplyGroundStatusToResDetailLineSQL, SQLConn)
+                Using cmd As SqlCommand = New SqlCommand(AutoApplyGroundPayDateSubmittedTimestampSQL, SQLConn)
                     cmd.ExecuteNonQuery()
                     bResult = True
                 End Using
@@ -243,7 +243,7 @@ Public Class CustAcctHistService
     ''' <summary>
     ''' Edits a saved card and, when the update changes a row, writes an audit event with the old
     ''' and new values. customerID is used only to clear other default cards. With its default of ""
-    ''' no clearing happens, because IsExitDefaultCard rejects an empty ID.
+    ''' no clearing happens, because IsExistDefaultCard rejects an empty ID.
     ''' </summary>
     Public Shared Sub UpdateAcctHist(ByVal sAcctHistKey As String, ByVal sConnectString As String, ByVal sAcctName As String, ByVal card_ExpDt As DateTime, ByVal sCardStreet As String, ByVal sCardZip As String, ByVal sGroundPay_CountryCode As String, ByVal sCard_type As String, ByVal sSetDefault As Boolean, Optional ByVal customerID As String = "")
         Dim sCustacchist As CustAcctHist = Nothing
@@ -268,7 +268,7 @@ Public Class CustAcctHistService
             ' flag back.
             If (CBool(sCustacchist.Card_Default)) Then
                 Dim sGrCustAccthistKey As String = ""
-                If IsExitDefaultCard(sConnectString, customerID, sGrCustAccthistKey) Then
+                If IsExistDefaultCard(sConnectString, customerID, sGrCustAccthistKey) Then
                     removeDefaultCard(sConnectString, customerID.ToString())
                 End If
             End If
@@ -285,13 +285,13 @@ Public Class CustAcctHistService
                 sOldData += ";;; Save As =" + sOldCustAcct.Card_type
                 sOldData += ";;; Set Default=" + sOldCustAcct.Card_Default
 
-                Dim sOldData2 As String = sOldCustAcct.CustomerAcct
-                sOldData2 += ";;; AccountName=" + sCustacchist.AcctName
-                sOldData2 += ";;; ExpDate=" + Format(sCustacchist.Card_ExpDt, "MM/yyyy")
-                sOldData2 += ";;; Street=" + sCustacchist.Card_Street
-                sOldData2 += ";;; Zip/Postal CD=" + sCustacchist.Card_zip
-                sOldData2 += ";;; Save As =" + sCustacchist.Card_type
-                sOldData2 += ";;; Set Default=" + sCustacchist.Card_Default
+                Dim sNewData As String = sOldCustAcct.CustomerAcct
+                sNewData += ";;; AccountName=" + sCustacchist.AcctName
+                sNewData += ";;; ExpDate=" + Format(sCustacchist.Card_ExpDt, "MM/yyyy")
+                sNewData += ";;; Street=" + sCustacchist.Card_Street
+                sNewData += ";;; Zip/Postal CD=" + sCustacchist.Card_zip
+                sNewData += ";;; Save As =" + sCustacchist.Card_type
+                sNewData += ";;; Set Default=" + sCustacchist.Card_Default
 
                 Dim sCustEventLog As New CustEventLog
                 sCustEventLog.OperatorID = "GroundPay"
@@ -301,7 +301,7 @@ Public Class CustAcctHistService
                 sCustEventLog.CustomerID = sOldCustAcct.CustomerID
                 sCustEventLog.Category = "GroundPay Charge Info"
                 sCustEventLog.FromData = sOldData
-                sCustEventLog.ToData = sOldData2
+                sCustEventLog.ToData = sNewData
 
                 If sOldCustAcct.CustomerID <> "-1" Then
                     Functions.InsertCustEventLog(sCustEventLog, sConnectString)
@@ -536,7 +536,7 @@ Public Class CustAcctHistService
     ''' Returns True if the customer has any row with setdefault = 1, and passes back the first such
     ''' row's key through custAccthistKey. An empty ID or "0" skips the query and returns False.
     ''' </summary>
-    Private Shared Function IsExitDefaultCard(ByVal sConnectString As String, ByVal customerID As String, ByRef custAccthistKey As String) As Boolean
+    Private Shared Function IsExistDefaultCard(ByVal sConnectString As String, ByVal customerID As String, ByRef custAccthistKey As String) As Boolean
         Dim result As Boolean = False
         Try
             ' The ">" comparison against "" is True for any non-empty string.
@@ -617,8 +617,7 @@ Public Class CustAcctHistService
                 End Using
             End Using
 
-            Dim sGroudPayCountryCode As String = ResdetailExtensionService.GetGroundPayCountryCodeByTripID(sTripID, sConnection)
-            sCustomerAcctHist.GroundPay_CountryCode = sGroudPayCountryCode
+            sCustomerAcctHist.GroundPay_CountryCode = ResdetailExtensionService.GetGroundPayCountryCodeByTripID(sTripID, sConnection)
         Catch ex As Exception
             log.Error(ex.ToString())
         End Try
@@ -688,19 +687,19 @@ Public Class CustAcctHistService
                 sOldData += ";;; Street=" + sOldCustAcct.Card_Street
                 sOldData += ";;; Zip/Postal CD=" + sOldCustAcct.Card_zip
                 sOldData += ";;; Save As =" + sOldCustAcct.Card_type
-                Dim sOldData2 As String = sOldCustAcct.CustomerAcct
-                sOldData2 += ";;; AccountName=" + sCustacchist.AcctName
-                sOldData2 += ";;; ExpDate=" + Format(sCustacchist.Card_ExpDt, "MM/yyyy")
-                sOldData2 += ";;; Street=" + sCustacchist.Card_Street
-                sOldData2 += ";;; Zip/Postal CD=" + sCustacchist.Card_zip
-                sOldData2 += ";;; Save As =" + sCustacchist.Card_type
+                Dim sNewData As String = sOldCustAcct.CustomerAcct
+                sNewData += ";;; AccountName=" + sCustacchist.AcctName
+                sNewData += ";;; ExpDate=" + Format(sCustacchist.Card_ExpDt, "MM/yyyy")
+                sNewData += ";;; Street=" + sCustacchist.Card_Street
+                sNewData += ";;; Zip/Postal CD=" + sCustacchist.Card_zip
+                sNewData += ";;; Save As =" + sCustacchist.Card_type
                 sCustEventLog = New CustEventLog
                 sCustEventLog.OperatorID = "GroundPay"
                 sCustEventLog.DateTimeStamp = Functions.GetDateTimeStamp(sConnectString)
                 sCustEventLog.CustomerID = sOldCustAcct.CustomerID
                 sCustEventLog.Category = "GroundPay Charge Info"
                 sCustEventLog.FromData = sOldData
-                sCustEventLog.ToData = sOldData2
+                sCustEventLog.ToData = sNewData
 
                 ' As in the other write paths, customer ID "-1" sends the event to the maintenance
                 ' log with a Title.
