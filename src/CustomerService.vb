@@ -19,11 +19,11 @@ Public Class CustomerService
     ''' The id is an Integer, so it is formatted straight into the SQL text rather than passed as a
     ''' parameter.
     ''' </summary>
-    Public Shared Function GetContactNameByCustomerID(ByVal cutsomerID As Integer, sConnectString As String) As String
+    Public Shared Function GetContactNameByCustomerID(ByVal customerID As Integer, sConnectString As String) As String
         Dim strContactName As String = ""
         Try
             Dim sql As String = ""
-            sql = String.Format("select isnull(contactName,'') contactName from customer where  customerid={0}", cutsomerID)
+            sql = String.Format("select isnull(contactName,'') contactName from customer where  customerid={0}", customerID)
             Using connection As New SqlConnection(sConnectString)
                 connection.Open()
                 Dim command As New SqlCommand(sql, connection)
@@ -50,7 +50,7 @@ Public Class CustomerService
     ''' Joins first and last name with a line break, so First_Name "Ann" and Last_Name "Lee" give
     ''' "Ann", CRLF, "Lee". Returns "" when no customer matches.
     ''' </summary>
-    Public Shared Function GetNameByCustomerID(ByVal cutsomerID As String, sConnectString As String) As String
+    Public Shared Function GetNameByCustomerID(ByVal customerID As String, sConnectString As String) As String
         Dim strContactName As String = ""
         Try
             Dim sql As String = ""
@@ -58,7 +58,7 @@ Public Class CustomerService
             Using connection As New SqlConnection(sConnectString)
                 connection.Open()
                 Dim command As New SqlCommand(sql, connection)
-                command.Parameters.AddWithValue("@customerid", cutsomerID)
+                command.Parameters.AddWithValue("@customerid", customerID)
                 Using reader As SqlDataReader = command.ExecuteReader
                     If reader.Read Then
                         strContactName = reader("First_Name") + vbCrLf + reader("Last_Name")
@@ -81,7 +81,7 @@ Public Class CustomerService
     ''' or the query fails.
     ''' </summary>
     Public Shared Function GetCustomerByID(ByVal sCustomerId As String, sConnectString As String) As Customer
-        Dim myObject As Customer = Nothing
+        Dim oCustomer As Customer = Nothing
         Try
             Dim sSQL As String
             sSQL = "select Email, Country, First_Name, Last_Name, Street, Address2, City, State, Zip, Phone from Customer where customerid = @customerid"
@@ -92,17 +92,17 @@ Public Class CustomerService
                     command.Parameters.AddWithValue("@customerid", sCustomerId)
                     Using reader As SqlDataReader = command.ExecuteReader
                         If reader.Read Then
-                            myObject = New Customer
-                            myObject.Email = reader("Email").ToString
-                            myObject.Country = reader("Country").ToString
-                            myObject.First_Name = reader("First_Name").ToString
-                            myObject.Last_Name = reader("Last_Name").ToString
-                            myObject.Street = reader("Street").ToString
-                            myObject.Address2 = reader("Address2").ToString
-                            myObject.City = reader("City").ToString
-                            myObject.State = reader("State").ToString
-                            myObject.Zip = reader("Zip").ToString
-                            myObject.Phone = reader("Phone").ToString
+                            oCustomer = New Customer
+                            oCustomer.Email = reader("Email").ToString
+                            oCustomer.Country = reader("Country").ToString
+                            oCustomer.First_Name = reader("First_Name").ToString
+                            oCustomer.Last_Name = reader("Last_Name").ToString
+                            oCustomer.Street = reader("Street").ToString
+                            oCustomer.Address2 = reader("Address2").ToString
+                            oCustomer.City = reader("City").ToString
+                            oCustomer.State = reader("State").ToString
+                            oCustomer.Zip = reader("Zip").ToString
+                            oCustomer.Phone = reader("Phone").ToString
                         End If
                     End Using
                 End Using
@@ -110,6 +110,6 @@ Public Class CustomerService
         Catch ex As Exception
             log.Error(ex.ToString())
         End Try
-        Return myObject
+        Return oCustomer
     End Function
 End Class

@@ -46,14 +46,14 @@ Public Class ResdetailExtensionService
     Public Shared Sub UpdateGroundPay_CCTokenByTripID(sTripID As String, sGroundPay_CCToken As String, sConnectString As String)
         Try
             Dim sqlstr = "Update ResdetailExtension Set GroundPay_CCToken = @GroundPay_CCToken where tripid = @TripID"
-            Dim lts As New List(Of KeyValuePair(Of String, Object))
-            lts.Add(New KeyValuePair(Of String, Object)("@TripID", sTripID))
-            lts.Add(New KeyValuePair(Of String, Object)("@GroundPay_CCToken", sGroundPay_CCToken))
+            Dim params As New List(Of KeyValuePair(Of String, Object))
+            params.Add(New KeyValuePair(Of String, Object)("@TripID", sTripID))
+            params.Add(New KeyValuePair(Of String, Object)("@GroundPay_CCToken", sGroundPay_CCToken))
             Using conn As New SqlClient.SqlConnection(sConnectString)
                 conn.Open()
                 Using cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(sqlstr, conn)
-                    For Each DE In lts
-                        cmd.Parameters.AddWithValue(DE.Key, DE.Value)
+                    For Each param In params
+                        cmd.Parameters.AddWithValue(param.Key, param.Value)
                     Next
                     cmd.ExecuteNonQuery()
                 End Using
@@ -99,7 +99,7 @@ Public Class ResdetailExtensionService
     Public Shared Function GetAddCardFromMailbyTripID(tripID As String, sConnectString As String) As String
         Dim addcardFrommail As String = String.Empty
         Try
-            Dim sqlstr = String.Format("SELECT addcardfrommail FROM ResdetailExtension WHERE tripID = @tripID")
+            Dim sqlstr = "SELECT addcardfrommail FROM ResdetailExtension WHERE tripID = @tripID"
             Using conn As New SqlClient.SqlConnection(sConnectString)
                 conn.Open()
                 Using cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(sqlstr, conn)
@@ -231,7 +231,7 @@ Public Class ResdetailExtensionService
     ''' Reads the e-mail from GroundPayRequest by invoice request instead of from the trip
     ''' extension, and does not search the archived table.
     ''' </summary>
-    Public Shared Function GetGroundPayEmailByInvoidRequest(sInvoidrequest As String, sConnectString As String) As String
+    Public Shared Function GetGroundPayEmailByInvoidRequest(sInvoiceNumReq As String, sConnectString As String) As String
         Dim sEmail As String = String.Empty
         Try
             ' The email column is aliased GroundPay_Email, so the reader lookup below must use the
@@ -240,7 +240,7 @@ Public Class ResdetailExtensionService
             Using conn As New SqlClient.SqlConnection(sConnectString)
                 conn.Open()
                 Using cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(sqlstr, conn)
-                    cmd.Parameters.AddWithValue("@InvoiceNumReq", sInvoidrequest)
+                    cmd.Parameters.AddWithValue("@InvoiceNumReq", sInvoiceNumReq)
                     Using reader As SqlDataReader = cmd.ExecuteReader()
                         If reader.Read() AndAlso Not IsDBNull(reader("GroundPay_Email")) Then
                             sEmail = reader("GroundPay_Email").ToString()
@@ -286,14 +286,14 @@ Public Class ResdetailExtensionService
     Public Shared Sub UpdateGroundPayCountryCodeByTripID(sGP_CountryCode As String, sTripID As String, sConnection As String)
         Try
             Dim sqlstr = "Update ResdetailExtension Set GroundPay_CountryCode = @GroundPay_CountryCode where tripid = @TripID"
-            Dim lts As New List(Of KeyValuePair(Of String, Object))
-            lts.Add(New KeyValuePair(Of String, Object)("@TripID", sTripID))
-            lts.Add(New KeyValuePair(Of String, Object)("@GroundPay_CountryCode", sGP_CountryCode))
+            Dim params As New List(Of KeyValuePair(Of String, Object))
+            params.Add(New KeyValuePair(Of String, Object)("@TripID", sTripID))
+            params.Add(New KeyValuePair(Of String, Object)("@GroundPay_CountryCode", sGP_CountryCode))
             Using conn As New SqlClient.SqlConnection(sConnection)
                 conn.Open()
                 Using cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(sqlstr, conn)
-                    For Each DE In lts
-                        cmd.Parameters.AddWithValue(DE.Key, DE.Value)
+                    For Each param In params
+                        cmd.Parameters.AddWithValue(param.Key, param.Value)
                     Next
                     cmd.ExecuteNonQuery()
                 End Using

@@ -271,16 +271,16 @@ Public Class ResdetaillineService
 
             Using SQLConnection As New SqlConnection(sConnectString)
                 SQLConnection.Open()
-                Dim sCommand As New SqlCommand(sSQLRequest, SQLConnection)
-                sCommand.Parameters.AddWithValue("@AuthCode", sCard_Auth_Cd)
-                sCommand.Parameters.AddWithValue("@PNReF", sPNReF)
-                sCommand.Parameters.AddWithValue("@PayMethod", iPayMethod)
-                sCommand.Parameters.AddWithValue("@Customeracct", sCustomerAcct)
-                sCommand.Parameters.AddWithValue("@Amount", dAmount)
-                sCommand.Parameters.AddWithValue("@Card_ExpDt", dExpDate)
-                sCommand.Parameters.AddWithValue("@TripID", tripid)
+                Dim command As New SqlCommand(sSQLRequest, SQLConnection)
+                command.Parameters.AddWithValue("@AuthCode", sCard_Auth_Cd)
+                command.Parameters.AddWithValue("@PNReF", sPNReF)
+                command.Parameters.AddWithValue("@PayMethod", iPayMethod)
+                command.Parameters.AddWithValue("@Customeracct", sCustomerAcct)
+                command.Parameters.AddWithValue("@Amount", dAmount)
+                command.Parameters.AddWithValue("@Card_ExpDt", dExpDate)
+                command.Parameters.AddWithValue("@TripID", tripid)
                 ' A trip ID with no row updates nothing and returns 0.
-                iResult = sCommand.ExecuteNonQuery()
+                iResult = command.ExecuteNonQuery()
                 SQLConnection.Close()
 
             End Using
